@@ -1,0 +1,455 @@
+using Microsoft.VisualBasic;
+using Microsoft.VisualBasic.CompilerServices;
+using MyFITS;
+using System;
+using System.Collections.Generic;
+using System.Data;
+using System.Drawing;
+using System.IO;
+using System.Linq;
+using System.Runtime.CompilerServices;
+using System.Windows.Forms;
+
+namespace PhotoRT
+{
+	public partial class ImageMathForm
+	{
+		/// <summary>
+		/// Builds one combined FITS image from the listed files and saves it next to the first
+		/// file. It then writes averaged timing and position details into it and opens the result.
+		/// </summary>
+		private void Calculate_Btn_Click(object sender, System.EventArgs e)
+		{
+			try
+			{
+				if (SelectedFiles_LB.Items.Count == 0)
+				{
+					Interaction.MsgBox("You first have to Add files or Add open images, before you can start a calculation", MsgBoxStyle.Exclamation,"Warning");
+					return;
+				}
+
+				// Every method needs at least two images to combine.
+				if (SelectedFiles_LB.Items.Count == 1)
+				{
+					Interaction.MsgBox("You have to add at least 2 files or images before you can start a calculation", MsgBoxStyle.Exclamation, "Warning");
+					return;
+				}
+
+				Base.WaitCursor(true);
+
+				string[] Filenames = new string[SelectedFiles_LB.Items.Count - 1 + 1];
+				int lastIdx = SelectedFiles_LB.Items.Count - 1;
+				for (int i = 0; i <= lastIdx; i++)
+					Filenames[i] = Conversions.ToString(SelectedFiles_LB.Items[i]);
+
+				var FC_Check = new FileCompatibilityChecker(Filenames);
+				FC_Check.MasterFileType = FC_Check.GetMasterFileType();
+				FC_Check.MinimalCheck = true;
+
+				My.MyProject.Forms.PhotoRT.WriteStatus(this, "Checking images compatibility...", false, 1);
+				double CCDTemp = -1d;
+				double ExposureTime = -1d;
+				string BayerPattern = default;
+				if (!FC_Check.CheckCompatibility(ref CCDTemp, ref ExposureTime, ref BayerPattern, true))
+				{
+					My.MyProject.Forms.PhotoRT.WriteStatus(this, "Image math failed", false, 1);
+					Interaction.MsgBox(FC_Check.FailReason, MsgBoxStyle.Exclamation, "Error");
+
+					Base.WaitCursor(false);
+					return;
+				}
+
+				Base.WaitCursor(true);
+
+				My.MyProject.Forms.PhotoRT.WriteStatus(this, "Calculation started ...", false, 1);
+				var FS = new FITSImageSet();
+				FS.Load(Filenames);
+				// Output goes to the folder of the first listed file. Its name is set by the Stack
+				// option, the method and normalisation, so a run with the same settings overwrites
+				// the earlier result.
+				string SaveFilename = Base.ExtractPathFromFileName(Filenames[0]) + @"\";
+				if (Stack_CB.Checked)
+				{
+					switch (MathMethod_CB.SelectedItem)
+					{
+						case "Sum": { SaveFilename += @"StackImage_Sum"; break; }
+						case "Mean": { SaveFilename += @"StackImage_Mean"; break; }
+						case "Median": { SaveFilename += @"StackImage_Median"; break; }
+						case "Sigma Mean": { SaveFilename += @"StackImage_SigmaMean"; break; }
+					}
+				}
+				else
+				{
+					switch (MathMethod_CB.SelectedItem)
+					{
+						case "Sum": { SaveFilename += @"MathImage_Sum"; break; }
+						case "Mean": { SaveFilename += @"MathImage_Mean"; break; }
+						case "Median": { SaveFilename += @"MathImage_Median"; break; }
+						case "Sigma Mean": { SaveFilename += @"MathImage_SigmaMean"; break; }
+					}
+				}
+				if (Normalize_CB.Checked)
+				{
+					SaveFilename += @"_Normalized.fit";
+					int lastIdx2 = SelectedFiles_LB.Items.Count - 1;
+					for (int i = 0; i <= lastIdx2; i++)
+					{
+						MyFITS.FITSImage VFITS = FS[i];
+						// Dividing each frame by its own median brings all frames to a common
+						// level near 1 before combining. A frame whose median is zero turns into
+						// infinities or NaNs.
+						VFITS.SetImage(VFITS / VFITS.Median);
+					}
+				}
+				else
+				{
+					SaveFilename += @".fit";
+				}
+				if (RemoveHotPixels_CB.Checked)
+				{
+					int lastIdx3 = SelectedFiles_LB.Items.Count - 1;
+					for (int i = 0; i <= lastIdx3; i++)
+					{
+						{
+							var withBlock = FS[i];
+							var image = new double[withBlock.Image.GetLength(0) - 1 + 1, withBlock.Image.GetLength(1) - 1 + 1];
+							// The hot-pixel remover works on a copy of the pixel array. The frame
+							// only receives the result through SetImage.
+							Array.Copy(withBlock.Image, image, withBlock.Image.Length);
+							image = HotPixelRemover.RemoveHotPixels(image);
+							withBlock.SetImage(image, true, false);
+						}
+					}
+				}
+				double JDStart = 0d;
+				double Exposure = 0d;
+				double RA = 0d;
+				double DE = 0d;
+				double FileJDStart = 0d;
+				double FileExposure = 0d;
+				foreach (string Filename in Filenames)
+				{
+					var FITSFile = new FitsFile(false);
+					{
+						string FileToLoad = Filename;
+						bool withBlock1 = false;
+						string withBlock2 = "";
+						bool withBlock3 = true;
+						bool withBlock4 = false;
+						FITSFile.LoadFile(ref FileToLoad, withBlock1, ref withBlock2, withBlock3, ref withBlock4);
+						FITSFile.JDStartExp(ref FileJDStart);
+						FITSFile.Exposure(ref FileExposure);
+						// RA and DE are taken from the first file that gives a non-zero value. A
+						// true zero coordinate is treated as not yet read.
+						if (RA == 0d)
+							FITSFile.RAd(ref RA);
+						if (DE == 0d)
+							FITSFile.DEd(ref DE);
+						JDStart += FileJDStart;
+						Exposure += FileExposure;
+						FITSFile.Dispose();
+					}
+					{
+						var withBlock5 = Conversions.ToString(MathMethod_CB.SelectedItem);
+						// For Sum only the first file is read, so JDStart and Exposure hold that
+						// file's values. For the other methods every file is summed and then
+						// averaged below.
+						if ((withBlock5 ?? "") == (@"Sum" ?? ""))
+							break;
+					}
+				}
+				if (Conversions.ToString(MathMethod_CB.SelectedItem) != @"Sum")
+				{
+					// Example: JD values 2460000.1 and 2460000.3 average to 2460000.2, the
+					// mid-time of the set.
+					JDStart = JDStart / Filenames.Count();
+					Exposure = Exposure / Filenames.Count();
+				}
+				// RA is read in degrees and divided by 15 to give hours, so 180 becomes 12 hours.
+				// The colons become spaces for the OBJCTRA keyword.
+				string RA_HMS = Base.Hours_Double_To_HHMMSS_String(RA / 15d, 2).Replace(":", " ");
+				string DE_DMS = Base.Hours_Double_To_HHMMSS_String(DE, 2).Replace(":", " ");
+				// Every frame from index 1 on is rotated to match frame 0. A frame that fails
+				// keeps its pixels and is only logged.
+				if (Stack_CB.Checked && Derotate_CB.Checked)
+				{
+					MyFITS.FITSImage FS0 = FS[0];
+					int lastIdx4 = Filenames.Count() - 1;
+					for (int i = 1; i <= lastIdx4; i++)
+					{
+						MyFITS.FITSImage VFITS = FS[i];
+						double[,] DerotatedImage = ImageRotation.RotateFitsImage(FS0, VFITS);
+						if (Base.IsSomething(DerotatedImage))
+							FS[i].SetImage(DerotatedImage);
+						else
+						{
+							My.MyProject.Forms.PhotoRT.WriteStatus(this, "Failed to derotate " + VFITS.FileName, false, 3);
+							Logger.Log(Logger.LogType.ErrorM, "Failed to derotate " + VFITS.FileName, null);
+						}
+					}
+				}
+				Base.WaitCursor(true);
+
+				var FITS = new MyFITS.FITSImage(SaveFilename, true);
+				// BITPIX 16 is set before combining. It may be replaced later when the source size
+				// is preserved.
+				FITS.Header.SetKey("BITPIX", "16", true, -1);
+
+				// Registration runs after derotation, so alignment is done on the already rotated
+				// frames.
+				if (Stack_CB.Checked)
+					FS.Register();
+
+				int exposure_factor = 1;
+				switch (MathMethod_CB.SelectedItem)
+				{
+					case @"Sum":
+					{
+						FITS.SetImage(FS.Sum(true).Image);
+						// A sum holds the signal of every frame, so the exposure written later is
+						// multiplied by the frame count. For example, 5 frames of 60 s give 300 s.
+						exposure_factor = Filenames.Count();
+						break;
+					}
+					case @"Mean":
+					{
+						FITS.SetImage(FS.Mean(true).Image, true, false);
+						break;
+					}
+					case @"Median":
+					{
+						FITS.SetImage(FS.Median().Image);
+						break;
+					}
+					case @"Sigma Mean":
+					{
+						FITS.SetImage(FS.MeanClipped(true, Conversions.ToDouble(SigmaValue_TB.Text)).Image);
+						break;
+					}
+				}
+
+				FS.GatherHeaders(FITS);
+
+				FITS.Header.SetKey("PHOTOMSW", "Zentatia " + Base.ConvertZentatiaProductVersionToAutoUpdaterVersion(), true);
+
+				if (Stack_CB.Checked)
+					FITS.Header.AddKey("HISTORY", " ", Conversions.ToString(Operators.AddObject(Operators.AddObject(Operators.AddObject(MathMethod_CB.SelectedItem, " of "), SelectedFiles_LB.Items.Count.ToString()), " stacked images")));
+				else
+					FITS.Header.AddKey("HISTORY", " ", Conversions.ToString(Operators.AddObject(Operators.AddObject(Operators.AddObject(MathMethod_CB.SelectedItem, " of "), SelectedFiles_LB.Items.Count.ToString()), " images")));
+
+				if (JDStart > 0d)
+				{
+					FITS.Header.SetKey("JD", JDStart.ToString());
+					FITS.Header.SetKey("DATE-OBS", Base.DateFromJD(JDStart).ToString("yyyy-MM-ddTHH:mm:ss.fff"));
+				}
+				FITS.Header.SetKey("OBJCTRA", RA_HMS);
+				FITS.Header.SetKey("OBJCTDEC", DE_DMS);
+
+				var FITSFile1 = new FitsFile(false);
+				bool withBlock6 = false;
+				string withBlock7 = default;
+				bool withBlock8 = false;
+				FITSFile1.LoadFile(ref Filenames[0], withBlock6, ref withBlock7, true, ref withBlock8);
+				CopyEssentialKeywords(FITSFile1.MyFitsImage, ref FITS, false);
+
+				// EXPOSURE is written only when the first file reports an exposure. That value
+				// replaces the one computed above and is scaled by exposure_factor.
+				if (FITSFile1.Exposure(ref Exposure))
+				{
+					Exposure = Exposure * exposure_factor;
+					FITS.Header.SetKey("EXPOSURE", Exposure.ToString());
+				}
+				string Filter = default;
+				if (FITSFile1.Filter(ref Filter))
+					FITS.Header.SetKey("FILTER", Filter);
+				FITSFile1 = null;
+				int WriteBITPIX = 0;
+				if (My.MyProject.Forms.PhotoRT.PM.MainLevel.PreserveFitsFileSize)
+				{
+					// The source BITPIX is kept only when every input file has the same one.
+					// Otherwise WriteBITPIX stays 0 and the writer chooses.
+					if (FS.FileNames.Count() > 0)
+					{
+						int OriginalBITPIX = Conversions.ToInteger(FS[0].Header.GetKeyValue("BITPIX"));
+						bool BITPIX_All_Same = true;
+						int lastIdx5 = FS.FileNames.Count() - 1;
+						for (int idx = 1; idx <= lastIdx5; idx++)
+						{
+							int idxBITPIX = Conversions.ToInteger(FS[idx].Header.GetKeyValue("BITPIX"));
+							if (idxBITPIX != OriginalBITPIX)
+							{
+								BITPIX_All_Same = false;
+								break;
+							}
+						}
+
+						if (BITPIX_All_Same)
+						{
+							WriteBITPIX = OriginalBITPIX;
+							FITS.Header.SetKey("BITPIX", OriginalBITPIX.ToString());
+							// Setting BSCALE 1 and BZERO 0 stores the pixel values unscaled in the
+							// kept BITPIX.
+							FITS.Header.SetKey("BSCALE", "1");
+							FITS.Header.SetKey("BZERO", "0");
+						}
+					}
+				}
+
+				Base.FitsImage_WriteImage(My.MyProject.Forms.PhotoRT.PM, FITS, WriteBITPIX, SaveFilename);
+				try
+				{
+					string tempName = SaveFilename + ".tmp";
+					// Only 64-bit float output is repacked. The repacked file goes to a .tmp file
+					// first and then replaces the saved file.
+					if (Conversions.ToDouble(FITS.Header.GetKeyValue("BITPIX")) == -64) // BITPIX is -64
+					{
+						FitsBitpixOptimizer.RepackToMinimalBitpix(SaveFilename, tempName);
+						File.Copy(tempName, SaveFilename, true);
+						File.Delete(tempName);
+					}
+				}
+				catch (Exception ex)
+				{
+				}
+
+				My.MyProject.Forms.PhotoRT.OpenFITSimage(SaveFilename);
+				My.MyProject.Forms.PhotoRT.WriteStatus(this, "Calculation finished", false, 1);
+				this.BringToFront();
+				Base.WaitCursor(false);
+			}
+			catch (Exception ex)
+			{
+				My.MyProject.Forms.PhotoRT.WriteStatus(this, "ImageMathForm - Calculate_Btn_Click failed: " + ex.Message, false, 1);
+				Logger.Log(Logger.LogType.ErrorM, "ImageMathForm - Calculate_Btn_Click failed: " + ex.Message, null);
+				Base.WaitCursor(false);
+			}
+		}
+
+		private void RemoveImage_Btn_Click(object sender, EventArgs e)
+		{
+			try
+			{
+				if (SelectedFiles_LB.SelectedItems.Count > 0)
+				{
+					int i;
+					int loopTo = SelectedFiles_LB.SelectedItems.Count - 1;
+					// Items are removed from the last selected one backwards, because each removal
+					// shrinks SelectedItems.
+					for (i = loopTo; i >= 0; i += -1)
+						SelectedFiles_LB.Items.Remove(RuntimeHelpers.GetObjectValue(SelectedFiles_LB.SelectedItems[i]));
+				}
+			}
+			catch (Exception ex)
+			{
+				Logger.Log(Logger.LogType.ErrorM, "ImageMathForm - RemoveImage_Btn_Click failed: " + ex.Message, null);
+			}
+		}
+
+        private void AdvancedFolder_SourceFolder_Btn_Click(object sender, EventArgs e)
+		{
+			try
+			{
+				AdvancedFolder_SourceFolder_TB.Text = Base.MyFolderSelector("Select folder with source FITS images");
+				My.MyProject.Forms.PhotoRT.PM.Calibration.AdvancedFolderSource = AdvancedFolder_SourceFolder_TB.Text;
+			}
+			catch (Exception ex)
+			{
+			}
+		}
+
+		private void AdvancedFolder_DestinationFolder_Btn_Click(object sender, EventArgs e)
+		{
+			try
+			{
+				AdvancedFolder_DestinationFolder_TB.Text = Base.MyFolderSelector("Select folder to store the combined FITS images");
+				My.MyProject.Forms.PhotoRT.PM.Calibration.AdvancedFolderDestination = AdvancedFolder_DestinationFolder_TB.Text;
+			}
+			catch (Exception ex)
+			{
+			}
+		}
+
+		private void AdvancedFolder_Calculate_Btn_Click(object sender, EventArgs e)
+		{
+			try
+			{
+				ProcessFilesInGroups(My.MyProject.Forms.PhotoRT.PM.Calibration.AdvancedFolderSource, My.MyProject.Forms.PhotoRT.PM.Calibration.AdvancedFolderGrouping);
+			}
+			catch (Exception ex)
+			{
+			}
+		}
+
+		private void AdvancedFolder_Abort_Btn_Click(object sender, EventArgs e)
+		{
+			// The flag is read by ProcessFilesInGroups between groups.
+			AdvancedFolder_Aborted = true;
+		}
+
+		/// <summary>
+		/// Combines the FITS files in Source in consecutive groups of G and writes one combined
+		/// file per group.
+		/// </summary>
+		public void ProcessFilesInGroups(string Source, int G, bool Verbose = false)
+		{
+			try
+			{
+				string[] Extensions = new[] { ".fts", ".fit", ".fits" };
+				// Extensions are compared in lower case, so .FIT and .Fits also match. Files are
+				// taken in the order Directory.GetFiles returns them.
+				string[] Files = Directory.GetFiles(Source).Where(F => Extensions.Contains(Path.GetExtension(F).ToLower())).ToArray();
+				AdvancedFolder_FileCounter = 1;
+				AdvancedFolder_Aborted = false;
+
+				// The destination folder is created if needed before any group is written.
+				if (!Directory.Exists(AdvancedFolder_DestinationFolder_TB.Text))
+					Directory.CreateDirectory(AdvancedFolder_DestinationFolder_TB.Text);
+
+				My.MyProject.Forms.PhotoRT.WriteStatus(this, "Combining files...", false, 3);
+				Base.WaitCursor(true);
+
+				int lastFile = Files.Length - 1;
+				// Example: 10 files with G = 4 give groups 1–4, 5–8 and 9–10. The last group may
+				// be shorter.
+				for (int i = 0; i <= lastFile; i = i + G)
+				{
+					string[] Batch = Files.Skip(i).Take(G).ToArray();
+
+					string S = $"Combining files {i + 1} to {i + Batch.Count()} of {Files.Length} ...";
+					My.MyProject.Forms.PhotoRT.WriteStatusAppend(this, S, false, 3);
+					if (Verbose == true)
+						My.MyProject.Forms.PhotoRT.BatchModeWriteStatus(S);
+
+					var CombinedFilename = Path.GetFileName(ProcessFiles(Batch));
+
+					S = "Combined file " + CombinedFilename + " written";
+					My.MyProject.Forms.PhotoRT.WriteStatus(this, S, false, 3);
+
+					if (Verbose == true)
+						My.MyProject.Forms.PhotoRT.BatchModeWriteStatus(S);
+
+					AdvancedFolder_FileCounter++;
+
+					// Abort is checked only after a group has been written, so the current group
+					// always finishes.
+					if (AdvancedFolder_Aborted)
+					{
+						My.MyProject.Forms.PhotoRT.WriteStatus(this, "Aborted", false, 3);
+						Base.WaitCursor(false);
+						break;
+					}
+				}
+
+				if (!AdvancedFolder_Aborted)
+					My.MyProject.Forms.PhotoRT.WriteStatus(this, "Calculation completed", false, 3);
+
+				Base.WaitCursor(false);
+			}
+			catch (Exception ex)
+			{
+				Base.WaitCursor(false);
+			}
+
+		}
+	}
+}
