@@ -462,13 +462,10 @@ namespace MyFITS
             int indx = 0;
             for (int i = 0; i < values.Length; i++)
             {
-                // Values are sorted, so a value outside the current bin is placed in the next bin.
-                // This assumes no bin between them is empty. If the gap spans more than one step,
-                // the count lands in the wrong bin.
-                if (values[i] >= bindivisions[indx] && values[i] < bindivisions[indx + 1])
-                    bins[indx] += 1;
-                else
-                    bins[++indx] += 1;
+                // Values are sorted, so the bin only moves forward, past any empty bins; the
+                // maximum stays in the last bin.
+                while (indx < Ndivisions - 1 && values[i] >= bindivisions[indx + 1]) indx++;
+                bins[indx] += 1;
             }
             return bins;
         }
@@ -477,8 +474,8 @@ namespace MyFITS
             Array.Sort(values);
             int Ndivisions = NDivs;
             double[] bindivisions = new double[Ndivisions + 1];
-            // Here the maximum equals the last edge exactly, so it fails the "<" test and goes
-            // into ++indx. The NDivs + 1 edges give only NDivs bins.
+            // Here the maximum equals the last edge exactly; it is counted in the last of the
+            // NDivs bins.
             double step = (values[values.Length - 1] - values[0]) / NDivs;
             for (int i = 0; i < bindivisions.Length; i++)
             {
@@ -493,10 +490,8 @@ namespace MyFITS
             int indx = 0;
             for (int i = 0; i < values.Length; i++)
             {
-                if (values[i] >= bindivisions[indx] && values[i] < bindivisions[indx + 1])
-                    bins[indx] += 1;
-                else
-                    bins[++indx] += 1;
+                while (indx < Ndivisions - 1 && values[i] >= bindivisions[indx + 1]) indx++;
+                bins[indx] += 1;
             }
             return bins;
         }
@@ -831,11 +826,11 @@ namespace MyFITS
             double X = -R * Math.Cos(lambda);
             double Y = -R * Math.Cos(e) * Math.Sin(lambda);
             double Z = -R * Math.Sin(e) * Math.Sin(lambda);
-            // Math.Cos and Math.Sin expect radians, so whatever values are passed as
-            // RightAscension_deg and Declination_deg are used directly as radians.
-            double barycentricCorrection = (1.0 / speedOfLightInAUDay) * (X * Math.Cos(RightAscension_deg) * Math.Cos(Declination_deg)
-                                                                        + Y * Math.Sin(RightAscension_deg) * Math.Cos(Declination_deg)
-                                                                        + Z * Math.Sin(Declination_deg));
+            // Math.Cos and Math.Sin expect radians.
+            double RightAscension = RightAscension_deg * Math.PI / 180, Declination = Declination_deg * Math.PI / 180;
+            double barycentricCorrection = (1.0 / speedOfLightInAUDay) * (X * Math.Cos(RightAscension) * Math.Cos(Declination)
+                                                                        + Y * Math.Sin(RightAscension) * Math.Cos(Declination)
+                                                                        + Z * Math.Sin(Declination));
             // The flag chooses between returning only the correction in days or the corrected
             // date.
             if (returnCorrectionOnly)

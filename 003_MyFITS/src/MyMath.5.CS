@@ -5,7 +5,7 @@ using System.Runtime.CompilerServices;
 
 namespace MyFITS
 {
-    public class MyMath
+    public partial class MyMath
     {
         /// <summary>
         /// Returns True if year is a leap-year.
@@ -216,7 +216,13 @@ namespace MyFITS
             double[,] sersic = new double[fov, fov];
 
             int centerPoint = (fov - 1) / 2;
-
+            double b_n = MathNet.Numerics.SpecialFunctions.GammaLowerRegularizedInv(2 * SersicFactor_n, 0.5);
+            for (int x = 0; x < fov; x++)
+                for (int y = 0; y < fov; y++)
+                {
+                    double r = Math.Sqrt((x - centerPoint) * (x - centerPoint) + (y - centerPoint) * (y - centerPoint));
+                    sersic[x, y] = Effective_Radius_Io * Math.Exp(-b_n * (Math.Pow(r / Effective_Radius_Re_PIXELS, 1 / SersicFactor_n) - 1));
+                }
             return sersic;
 
         }// end Sersic

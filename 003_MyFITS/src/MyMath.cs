@@ -189,10 +189,10 @@ namespace MyFITS
                         // Fitting Matrix mtrx[m,n] consists of multiple different non-constant values coresponding to model different parameters.
                         mtrx[0, 0] += 2 / z2p6Pz2 / w_i;
                         mtrx[1, 1] += 2 * p0_2p6_2 * DTS_2 / (w_i * ZC_p6_1sq) -
-                                       2 * p0p6 * (A_2sq / p4_2 + B_2sq / p5_2) * V / (w_i * ZC_p6_1) +
+                                       2 * p0p6 * (A_2 * cosTheta / p4_2 + B_2 * sinTheta / p5_2) * V / (w_i * ZC_p6_1) +
                                        2 * p0p6 * DTS_2 * p6_1 * V / (w_i * ZC_p6_2);
                         mtrx[2, 2] += 2 * p0_2p6_2 * U_2 / (w_i * ZC_p6_1sq) -
-                                       2 * p0p6 * (A_2sq / p5_2 + B_2sq / p4_2) * V / (w_i * ZC_p6_1) +
+                                       2 * p0p6 * (A_2 * cosTheta / p5_2 + B_2 * sinTheta / p4_2) * V / (w_i * ZC_p6_1) +
                                        2 * p0p6 * U_2 * p6_1 * V / (w_i * ZC_p6_2);
                         mtrx[3, 3] += 2 * p0_2p6_2 * VSQ_2 / (w_i * ZC_p6_1sq) +
                                         2 * p0p6 * V * (2 * DT1 / p4_2 - 2 * DT2 / p4_2 - 2 * DT1 / p5_2 + 2 * DT2 / p5_2) / (w_i * ZC_p6_1) +
