@@ -36,7 +36,7 @@ Public Class FWHM
             Dim maxX As Integer, maxY As Integer
 
             ' The first index is the offset along x and the second along y. For example, x = 100
-            ' and y = 200 read x from 90 to 99 and y from 190 to 210.
+            ' and y = 200 read x from 90 to 110 and y from 190 to 210.
             CreateSubImage(x, y)
             SubImageMaxPix(maxX, maxY)
 
@@ -219,7 +219,7 @@ ax3:
         Dim endrow As Integer = CType(x + (OptimalBoxSize / 2), Integer)
         Dim endcol As Integer = CType(y + (OptimalBoxSize / 2), Integer)
 
-        Parallel.For(startrow, endrow, Sub(row)
+        Parallel.For(startrow, endrow + 1, Sub(row)
                                            For col = startcol To endcol
                                                SubImage((row - startrow), CType((col - startcol), Integer)) = ParentFitsFile.GetImageValueInt(row, CType(col, Integer))
                                            Next
