@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
+using System.Linq;
 using System.Text;
 
 namespace MyFITS
@@ -85,6 +86,9 @@ namespace MyFITS
             if (slash >= 0) result.Comment = field.Substring(slash + 1).Trim();
             return result;
         }
+
+        /// <summary>The keys of the value cards, in order.</summary>
+        internal IEnumerable<string> Keys => cards.Where(c => !IsCommentary(c.Key)).Select(c => c.Key);
 
         /// <summary>The value of the first card with this key, without quotes; "" when there is none.</summary>
         public string GetKeyValue(string key)
