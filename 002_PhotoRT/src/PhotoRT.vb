@@ -20,6 +20,7 @@ Public Class PhotoRT
         Controls.Add(StatusBar)
         Controls.Add(MainMenu)
         MainMenuStrip = MainMenu
+        AddScreen("UCAC4 installation", "UCAC4downloadForm", Sub() Call New UCAC4downloadForm().Initialize())
         AddScreen("Image Math", "ImageMathForm", Sub() CreateObject("PhotoRT.ImageMathForm").Initialize())
     End Sub
 

@@ -32,6 +32,33 @@ Public Module TestEnvironment
         Return main
     End Function
 
+    ''' <summary>Runs action while a timer closes each message box it shows; returns their captions and texts.</summary>
+    Public Function AnswerMessageBoxes(action As Action) As List(Of String)
+        Dim shown As New List(Of String)
+        Using timer As New Timer With {.Interval = 50}
+            AddHandler timer.Tick, Sub()
+                                       Dim box As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Modal)
+                                       If box Is Nothing Then Return
+                                       ' The message box draws its text itself; it is read from the box's string fields.
+                                       Dim fields = box.GetType().GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Where(Function(f) f.FieldType Is GetType(String))
+                                       shown.Add(box.Text & ": " & String.Join(" ", fields.Select(Function(f) f.GetValue(box))))
+                                       box.Close()
+                                   End Sub
+            timer.Start()
+            action()
+        End Using
+        Return shown
+    End Function
+
+    ''' <summary>Starts a loopback stand-in server (python3 script under stubs/) and returns it with the address it printed.</summary>
+    Public Function StartStub(script As String, arguments As String, ByRef address As String) As Process
+        Dim stubs As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs"))
+        Dim start As New ProcessStartInfo("python3", """" & Path.Combine(stubs, script) & """ " & arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Dim server As Process = Process.Start(start)
+        address = server.StandardOutput.ReadLine()
+        Return server
+    End Function
+
     ''' <summary>Writes image (x, y) as a FITS file with the given header keys.</summary>
     Public Function WriteFits(file As String, image As Double(,), Optional precision As TypeCode = TypeCode.UInt16, Optional keys As String() = Nothing) As String
         Dim fits As New FITSImage(file, True)
