@@ -174,5 +174,145 @@ Public Module Base
         image.WriteImage(fileName, precision, True)
     End Sub
 
+    Private ReadOnly ScreenScale As SizeF = GetScreenScale()
+
+    Private Function GetScreenScale() As SizeF
+        Try
+            Using g As Graphics = Graphics.FromHwnd(IntPtr.Zero)
+                Return New SizeF(g.DpiX / 96, g.DpiY / 96)
+            End Using
+        Catch ex As Exception
+            Return New SizeF(1, 1)
+        End Try
+    End Function
+
+    ''' <summary>A width in pixels at 96 dpi scaled to the screen's dpi.</summary>
+    Public Function SX(pixels As Integer) As Integer
+        Return CInt(pixels * ScreenScale.Width)
+    End Function
+
+    ''' <summary>A height in pixels at 96 dpi scaled to the screen's dpi.</summary>
+    Public Function SY(pixels As Integer) As Integer
+        Return CInt(pixels * ScreenScale.Height)
+    End Function
+
+    Public Function FileExists(filePath As String) As Boolean
+        Return File.Exists(filePath)
+    End Function
+
+    ''' <summary>True when the folder holding the file is named folderName (case-insensitive).</summary>
+    Public Function IsLastFolderEqualTo(filePath As String, folderName As String) As Boolean
+        Return String.Equals(ExtractFileNameFromPath(ExtractPathFromFileName(filePath)), folderName, StringComparison.OrdinalIgnoreCase)
+    End Function
+
+    ''' <summary>Creates the folder (no error when it exists) and gives it its parent's access rules where the system has them.</summary>
+    Public Sub CreateSubfolderWithPermissionsOfParentFolder(folder As String)
+        Directory.CreateDirectory(folder)
+        Try
+            Directory.SetAccessControl(folder, Directory.GetAccessControl(ExtractPathFromFileName(folder)))
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    ''' <summary>An AAVSO AUID: three digits, three capitals, three digits ("000-BBC-123").</summary>
+    Public Function IsValidAUID(auid As String) As Boolean
+        Return auid IsNot Nothing AndAlso Text.RegularExpressions.Regex.IsMatch(auid, "^\d{3}-[A-Z]{3}-\d{3}$")
+    End Function
+
+    ''' <summary>Waits the seconds; with KeepResponsive the windows go on processing their messages.</summary>
+    Public Sub Wait(seconds As Double, KeepResponsive As Boolean)
+        Dim until As DateTime = DateTime.Now.AddSeconds(seconds)
+        While DateTime.Now < until
+            If KeepResponsive Then Application.DoEvents()
+            Threading.Thread.Sleep(If(KeepResponsive, 20, CInt(Math.Max(0, (until - DateTime.Now).TotalMilliseconds))))
+        End While
+    End Sub
+
+    ''' <summary>"hh:mm:ss.ss" as "12h30m00.00s" (or "12 30 00.00" without Units), the seconds with decimals digits.</summary>
+    Public Function PrettyPrintRA(hhmmss As String, Units As Boolean, decimals As Integer) As String
+        Return PrettyPrint(hhmmss, If(Units, {"h", "m", "s"}, {" ", " ", ""}), decimals)
+    End Function
+
+    ''' <summary>"dd:mm:ss.ss" as "-10°30'00.00""" (or "-10 30 00.00" without Units).</summary>
+    Public Function PrettyPrintDeg(ddmmss As String, Units As Boolean, decimals As Integer) As String
+        Return PrettyPrint(ddmmss, If(Units, {"°", "'", """"}, {" ", " ", ""}), decimals)
+    End Function
+
+    Private Function PrettyPrint(sexagesimal As String, marks As String(), decimals As Integer) As String
+        Dim parts As String() = sexagesimal.Split(":"c)
+        Dim seconds As Double = Double.Parse(parts(2), CultureInfo.InvariantCulture)
+        Return parts(0) & marks(0) & parts(1) & marks(1) & seconds.ToString(If(decimals > 0, "00." & New String("0"c, decimals), "00"), CultureInfo.InvariantCulture) & marks(2)
+    End Function
+
+    ''' <summary>A UCAC4 number as stored ("123-456789") shown as "UCAC4 123-456789"; other names unchanged.</summary>
+    Public Function UCAC4NameConverter(id As String) As String
+        If Text.RegularExpressions.Regex.IsMatch(If(id, ""), "^\d{3}-\d{6}$") Then Return "UCAC4 " & id
+        Return id
+    End Function
+
+    ''' <summary>low &lt;= value &lt;= high, or strictly between them when Exclusive.</summary>
+    Public Function InBetween(value As Double, low As Double, high As Double, Exclusive As Boolean) As Boolean
+        If Exclusive Then Return value > low AndAlso value < high
+        Return value >= low AndAlso value <= high
+    End Function
+
+    ''' <summary>
+    ''' Reorders dict by the value of the parameterless function named functionName on each entry
+    ''' (called by reflection); False when the function is missing or fails.
+    ''' </summary>
+    Public Function SortDictionaryByFunction(Of T)(ByRef dict As Dictionary(Of String, T), functionName As String, Ascending As Boolean) As Boolean
+        Try
+            Dim key As Reflection.MethodInfo = GetType(T).GetMethod(functionName, Type.EmptyTypes)
+            Dim keyOf As Func(Of KeyValuePair(Of String, T), Object) = Function(entry) key.Invoke(entry.Value, Nothing)
+            Dim sorted = If(Ascending, dict.OrderBy(keyOf), dict.OrderByDescending(keyOf))
+            dict = sorted.ToDictionary(Function(entry) entry.Key, Function(entry) entry.Value)
+            Return True
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>Great-circle distance in degrees between two positions in degrees.</summary>
+    Public Function AngularSeparation(ra1 As Double, de1 As Double, ra2 As Double, de2 As Double) As Double
+        Dim r As Double = Math.PI / 180
+        Dim h As Double = Math.Sin((de2 - de1) * r / 2) ^ 2 + Math.Cos(de1 * r) * Math.Cos(de2 * r) * Math.Sin((ra2 - ra1) * r / 2) ^ 2
+        Return 2 * Math.Asin(Math.Min(1, Math.Sqrt(h))) / r
+    End Function
+
+    ''' <summary>
+    ''' True when the star (degrees) falls in the field centred on fovRA, fovDEC (degrees), fovWidth
+    ''' by fovHeight arcminutes, turned by rollAngle degrees: the star is projected on the tangent
+    ''' plane at the centre and turned back by the roll.
+    ''' </summary>
+    Public Function IsStarInFOV(ra As Double, dec As Double, fovRA As Double, fovDEC As Double, fovWidth As Double, fovHeight As Double, rollAngle As Double) As Boolean
+        Dim r As Double = Math.PI / 180
+        Dim cosC As Double = Math.Sin(fovDEC * r) * Math.Sin(dec * r) + Math.Cos(fovDEC * r) * Math.Cos(dec * r) * Math.Cos((ra - fovRA) * r)
+        If cosC <= 0 Then Return False
+        Dim xi As Double = Math.Cos(dec * r) * Math.Sin((ra - fovRA) * r) / cosC / r * 60
+        Dim eta As Double = (Math.Cos(fovDEC * r) * Math.Sin(dec * r) - Math.Sin(fovDEC * r) * Math.Cos(dec * r) * Math.Cos((ra - fovRA) * r)) / cosC / r * 60
+        Dim x As Double = xi * Math.Cos(rollAngle * r) + eta * Math.Sin(rollAngle * r)
+        Dim y As Double = -xi * Math.Sin(rollAngle * r) + eta * Math.Cos(rollAngle * r)
+        Return Math.Abs(x) <= fovWidth / 2 AndAlso Math.Abs(y) <= fovHeight / 2
+    End Function
+
+    ''' <summary>
+    ''' Asks AAVSO's VSX (at the address in the settings) for the star; True when VSX knows it, with
+    ''' its AUID (may be "") and OID.
+    ''' </summary>
+    Public Function AAVSO_GetAUIDandOID(starName As String, ByRef AUID As String, ByRef OID As String) As Boolean
+        Try
+            Using client As New Net.WebClient
+                Dim answer As String = client.DownloadString(PhotoRT.PM.IDCard.VSXAddress & "/vsx/index.php?view=api.object&ident=" & Uri.EscapeDataString(starName) & "&format=json")
+                Dim found = TryCast(Newtonsoft.Json.Linq.JObject.Parse(answer)("VSXObject"), Newtonsoft.Json.Linq.JObject)
+                If found Is Nothing OrElse found("OID") Is Nothing Then Return False
+                OID = CStr(found("OID"))
+                AUID = If(CStr(found("AUID")), "")
+                Return True
+            End Using
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
 End Module
 End Namespace

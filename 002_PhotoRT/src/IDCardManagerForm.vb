@@ -121,9 +121,13 @@ Public Class IDCardManagerForm
 
         Try
 
+            ' Under Mono FormClosing runs a second time during Dispose; the first pass did it all.
+            If mClosing Then Exit Sub
             ' Set first so that a DGV_Populate still running through DoEvents stops at its next
             ' row.
             mClosing = True
+            ' With the FOV filter on, the full set is saved, not the filtered one.
+            If IsSomething(mOriginalIDCardDict) Then PhotoRT.mIDCardsMemory.IDCardDict = mOriginalIDCardDict
             WaitCursor(False)
 
             ' Save mIDCardsMemory to file
@@ -225,7 +229,7 @@ Public Class IDCardManagerForm
         DGV_SetHeight()
 
         ' Position the form within Zentatia main form
-        ParentChildWindowPlacement(Me, PhotoRT, eWindowPlacementMethod.cTopLeftPlacement)
+        ParentChildWindowPlacement(PhotoRT, Me, eWindowPlacementMethod.cTopLeftPlacement)
 
         ' Initialize scrollbar
         CustomScrollBar1.Maximum = NbrDictEntries - NbrAllowedRows
@@ -641,11 +645,12 @@ Public Class IDCardManagerForm
             Dim ChangeMade As Boolean = False
 
             ' Retrieve the StarName
+            mRowSelectionManager.ListOfSelectedRowIndices.Sort()
             mRowSelectionManager.ListOfSelectedRowIndices.Reverse() ' reverse the list so that we always delete starts for the largest index. This will ensure that the entries in the list of remaining selected rows remain valid
             ' DeleteIDCard changes IDCardDict, and TheList is rebuilt from it on every pass.
             ' Processing the highest index first keeps the lower indices that are still pending
-            ' pointing at the same cards. Reverse works in place, so the selection list stays in
-            ' descending order after this handler.
+            ' pointing at the same cards. Sort and Reverse work in place, so the selection list
+            ' stays in descending order after this handler.
             For Each SelectedRowIndex As Integer In mRowSelectionManager.ListOfSelectedRowIndices
                 Dim TheList As New List(Of String)(PhotoRT.mIDCardsMemory.IDCardDict.Keys)
                 Dim KeyString As String = TheList(SelectedRowIndex)
@@ -684,7 +689,7 @@ Public Class IDCardManagerForm
                 PhotoRT.mIDCardsMemory.DeleteIDCard(theStarName)
 
                 ' Erase row in DGV
-                DGV_EraseRow(SelectedRowIndex)
+                DGV_EraseRow(SelectedRowIndex - StartIndexShown)
 
             Next
 
@@ -1159,9 +1164,9 @@ Public Class IDCardManagerForm
                                 MsgBox("Import of ID Card " & ExtractFileNameFromPath(TheFile) & " failed", MsgBoxStyle.OkOnly, "Zentatia " & ConvertZentatiaProductVersionToAutoUpdaterVersion())
                                 WaitCursor(True)
                             Else
-                                ' PNG files are skipped here because each one is copied together
-                                ' with its XML below.
-                                If Path.GetExtension(TheFile).ToUpper = ".PNG" Then
+                                ' Only XML files are cards; a PNG is copied together with its XML
+                                ' below.
+                                If Path.GetExtension(TheFile).ToUpper <> ".XML" Then
                                     Continue For
                                 End If
                                 PhotoRT.mIDCardsMemory.UpdateIDCardState(RemoveFileExtension(ExtractFileNameFromPath(TheFile)), False)
@@ -1197,7 +1202,7 @@ Public Class IDCardManagerForm
                                 MsgBox("Import of ID Card " & ExtractFileNameFromPath(TheFile) & " failed", MsgBoxStyle.OkOnly, "Zentatia " & ConvertZentatiaProductVersionToAutoUpdaterVersion())
                                 WaitCursor(True)
                             Else
-                                If Path.GetExtension(TheFile).ToUpper = ".PNG" Then
+                                If Path.GetExtension(TheFile).ToUpper <> ".XML" Then
                                     Continue For
                                 End If
                                 Dim Destination As String = PhotoRT.IDCardsFolder & "\" & ExtractFileNameFromPath(TheFile)
@@ -1469,7 +1474,7 @@ Public Class IDCardManagerForm
                         DidGetAlert = True
                     End If
 
-                    Dim Link As String = "https://www.aavso.org/vsx/index.php?view=detail.requestauid&oid=" & RetrievedOID
+                    Dim Link As String = PhotoRT.PM.IDCard.VSXAddress & "/vsx/index.php?view=detail.requestauid&oid=" & RetrievedOID
 
                     Try
                         WaitCursor(True)
@@ -1554,7 +1559,7 @@ Public Class IDCardManagerForm
 
             ' Find the entry with the specified StarName in the Dictionary
             Dim theList As String() = PhotoRT.mIDCardsMemory.IDCardDict.Keys.ToArray 'values is an ICollection(Of String)
-            For index As Integer = 0 To NbrDictEntries - 1
+            For index As Integer = 0 To theList.Length - 1
                 ' Retrieve the IDCard from the Dictionary
                 Dim KeyString As String = theList(index)
                 Dim theIDCard As IDCard = PhotoRT.mIDCardsMemory.IDCardDict(KeyString)
@@ -1691,7 +1696,7 @@ Public Class IDCardManagerForm
     Private Sub DGV_ScrollToBottom(Optional ClearSelectedRows As Boolean = True)
 
         ' Set StartIndexShown to the requested value
-        StartIndexShown = NbrDictEntries
+        StartIndexShown = PhotoRT.mIDCardsMemory.IDCardDict.Count
 
         ' Populate DGV
         DGV_Populate()
@@ -1950,6 +1955,8 @@ Public Class IDCardManagerForm
             ' and grid rows 0..9 are filled. With 250 cards and StartIndexShown 250, the window is
             ' 210..249.
             Dim startIndex As Integer = CInt(Min(StartIndexShown, NbrDictEntries - NbrAllowedRows))
+            ' Grid row r shows card StartIndexShown + r, so StartIndexShown follows the clamp.
+            StartIndexShown = CInt(Max(0, startIndex))
             Dim endIndex As Integer = CInt(Min(startIndex + NbrAllowedRows - 1, NbrDictEntries - 1))
 
             For index As Integer = startIndex To endIndex

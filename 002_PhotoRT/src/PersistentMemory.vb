@@ -26,9 +26,12 @@ Public Class PersistentMemory
     Public Class IDCardSettings
         ''' <summary>"RA Dec" in decimal degrees, separated by one space.</summary>
         Public RaDePosition_StarName As String = "0 0"
-        Public RaDePosition_FOVwidth As Double = 1
-        Public RaDePosition_FOVheight As Double = 1
+        ''' <summary>The field of view in arcminutes, its roll angle in degrees.</summary>
+        Public RaDePosition_FOVwidth As Double = 60
+        Public RaDePosition_FOVheight As Double = 60
         Public RaDePosition_FOVroll As Double = 0
+        ''' <summary>AAVSO VSX's base address (the loopback stand-in by default).</summary>
+        Public VSXAddress As String = "http://127.0.0.1:8045"
     End Class
 
     Public Shared ReadOnly Property SettingsFolder As String

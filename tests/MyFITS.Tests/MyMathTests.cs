@@ -227,9 +227,6 @@ namespace MyFITS.Tests
         [Fact]
         public void RegistryAndPythonChecks()
         {
-            string home = Path.Combine(Path.GetTempPath(), "myfits-reg-" + Guid.NewGuid());
-            Directory.CreateDirectory(home);
-            Environment.SetEnvironmentVariable("HOME", home);
             REG.SetReg("MyFITSTest", "Answer", "42");
             Assert.Equal("42", REG.GetReg("MyFITSTest", "Answer"));
             string stubs = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "python"));

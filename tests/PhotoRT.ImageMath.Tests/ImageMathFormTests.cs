@@ -23,7 +23,6 @@ namespace PhotoRT.ImageMath.Tests
         {
             string home = Path.Combine(Path.GetTempPath(), "imagemath-tests-" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(home);
-            Environment.SetEnvironmentVariable("HOME", home);
             return home;
         }
 

@@ -4,8 +4,9 @@ Imports MyFITS
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Shared set-up: a temporary home (settings and Documents\Zentatia live there), the invariant
-''' culture, the program's main window and FITS files written with MyFITS.
+''' Shared set-up: a temporary folder for the test files (test.runsettings gives the test host a
+''' home of its own for the settings), the invariant culture, the program's main window and FITS
+''' files written with MyFITS.
 ''' </summary>
 Public Module TestEnvironment
     Public ReadOnly Home As String = CreateHome()
@@ -13,7 +14,6 @@ Public Module TestEnvironment
     Private Function CreateHome() As String
         Dim folder As String = Path.Combine(Path.GetTempPath(), "photort-tests-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
-        Environment.SetEnvironmentVariable("HOME", folder)
         Return folder
     End Function
 
@@ -32,8 +32,11 @@ Public Module TestEnvironment
         Return main
     End Function
 
-    ''' <summary>Runs action while a timer closes each message box it shows; returns their captions and texts.</summary>
-    Public Function AnswerMessageBoxes(action As Action) As List(Of String)
+    ''' <summary>
+    ''' Runs action while a timer answers each message box it shows with the button whose text is
+    ''' answer (or closes it); returns the boxes' captions and texts.
+    ''' </summary>
+    Public Function AnswerMessageBoxes(action As Action, Optional answer As String = "") As List(Of String)
         Dim shown As New List(Of String)
         Using timer As New Timer With {.Interval = 50}
             AddHandler timer.Tick, Sub()
@@ -42,7 +45,8 @@ Public Module TestEnvironment
                                        ' The message box draws its text itself; it is read from the box's string fields.
                                        Dim fields = box.GetType().GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Where(Function(f) f.FieldType Is GetType(String))
                                        shown.Add(box.Text & ": " & String.Join(" ", fields.Select(Function(f) f.GetValue(box))))
-                                       box.Close()
+                                       Dim button = box.Controls.OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = answer)
+                                       If button IsNot Nothing Then button.PerformClick() Else box.Close()
                                    End Sub
             timer.Start()
             action()
