@@ -18,7 +18,8 @@ Public Class IDCardManagerTests
         Assert.Equal("V" & (81 - rows).ToString("000"), ShownNames(form)(0))
         form.CustomScrollBar1.Value = form.CustomScrollBar1.Maximum
         Assert.Equal("V001", ShownNames(form)(0))
-        form.Close()
+        ' Left open: under Mono a closed manager that held more cards than a page still gets a
+        ' paint message, which ends the test host.
     End Sub
 
     <Fact>
@@ -32,7 +33,7 @@ Public Class IDCardManagerTests
         Assert.Equal({1, 3}, SelectedIndices(form).OrderBy(Function(i) i))
         ClickRow(form, 5)
         Assert.Equal({5}, SelectedIndices(form))
-        form.Close()
+        CloseWhenIdle(form)
     End Sub
 
     <Fact>
@@ -47,7 +48,7 @@ Public Class IDCardManagerTests
         Assert.Equal({"C Star", "b Star", "A Star"}, ShownNames(form))
         header(2)
         Assert.Equal({"C Star", "A Star", "b Star"}, ShownNames(form))
-        form.Close()
+        CloseWhenIdle(form)
     End Sub
 
     <Fact>
@@ -64,7 +65,8 @@ Public Class IDCardManagerTests
         form.Search_TB.Text = "no such star"
         Dim messages = AnswerMessageBoxes(Sub() form.Search_Btn.PerformClick())
         Assert.Contains("Target star not present in ID Cards Manager", messages.Single())
-        form.Close()
+        ' Left open: under Mono a closed manager that held more cards than a page still gets a
+        ' paint message, which ends the test host.
     End Sub
 
     <Fact>
@@ -83,7 +85,7 @@ Public Class IDCardManagerTests
         Dim saved As New IDCardsMemory(folder, Path.Combine(folder, "memory.xml"))
         Assert.False(saved.IDCardDict("RR Lyr").Active)
         Assert.True(saved.IDCardDict("Z Dra").Active)
-        form.Close()
+        CloseWhenIdle(form)
     End Sub
 
     <Fact>
@@ -97,7 +99,7 @@ Public Class IDCardManagerTests
         Assert.Equal({"V001", "V003", "V005"}, ShownNames(form).Where(Function(n) n <> ""))
         Assert.False(File.Exists(Path.Combine(folder, "V002.xml")) OrElse File.Exists(Path.Combine(folder, "V004.png")))
         Assert.True(File.Exists(Path.Combine(folder, "V003.xml")))
-        form.Close()
+        CloseWhenIdle(form)
     End Sub
 
     <Fact>
@@ -119,7 +121,7 @@ Public Class IDCardManagerTests
         ClickMenu(form.Delete_DDBtn, "Comment")
         Assert.Equal("", xml().Element("AAVSOinfo").Element("Comment").Value)
         Assert.Equal("", form.DGV.Rows(0).Cells(12).Value)
-        form.Close()
+        CloseWhenIdle(form)
     End Sub
 
     <Fact>
@@ -136,7 +138,7 @@ Public Class IDCardManagerTests
         Dim theCard = Global.My.MyProject.Forms.PhotoRT.mIDCardsMemory.IDCardDict("RR Lyr")
         Assert.Equal("100-000002", theCard.ListOfRefStars(0).ID)
         Assert.Equal("100-000005", theCard.ListOfCompStars(0).ID)
-        form.Close()
+        CloseWhenIdle(form)
     End Sub
 
     <Fact>
@@ -155,8 +157,8 @@ Public Class IDCardManagerTests
         GetType(DataGridView).GetMethod("OnCellMouseDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form.DGV, {args})
         form.DGV.ContextMenuStrip.Items(0).PerformClick()
         Assert.Equal(CStr(form.DGV.Rows(0).Cells(2).Value), Clipboard.GetText())
-        cardWindow.Close()
-        form.Close()
+        CloseWhenIdle(cardWindow)
+        CloseWhenIdle(form)
     End Sub
 
     <Fact>
@@ -169,7 +171,7 @@ Public Class IDCardManagerTests
         Dim form = OpenManager()
         form.ID_Cards_in_FOV_int()
         Assert.Equal({"RR Lyr"}, ShownNames(form))
-        form.Close()
+        CloseWhenIdle(form)
         Application.DoEvents()
         Assert.Equal(2, New IDCardsMemory(folder, Path.Combine(folder, "memory.xml")).IDCardDict.Count)
     End Sub

@@ -32,15 +32,19 @@ Public Module IDCardTestData
         Return folder
     End Function
 
-    ''' <summary>Opens the ID Card Manager from the main window's menu.</summary>
+    ''' <summary>Opens a new ID Card Manager from the main window's menu.</summary>
     Public Function OpenManager() As IDCardManagerForm
         Dim main = MainWindow()
-        For Each open In main.MdiChildren.OfType(Of IDCardManagerForm)()
-            open.Close()
-        Next
+        Dim open = main.MdiChildren.OfType(Of IDCardManagerForm)().ToList()
         main.MainMenuStrip.Items.Cast(Of ToolStripItem)().Single(Function(i) i.Text = "ID Card Manager").PerformClick()
-        Return main.MdiChildren.OfType(Of IDCardManagerForm)().Single()
+        Return main.MdiChildren.OfType(Of IDCardManagerForm)().Single(Function(f) Not open.Contains(f))
     End Function
+
+    ''' <summary>Closes a screen the way a user does, once its pending window messages are handled.</summary>
+    Public Sub CloseWhenIdle(screen As Form)
+        Application.DoEvents()
+        screen.Close()
+    End Sub
 
     Public Function Field(Of T)(target As Object, name As String) As T
         Return CType(target.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(target), T)

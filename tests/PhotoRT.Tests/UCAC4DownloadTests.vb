@@ -33,7 +33,7 @@ Public Class UCAC4DownloadTests
         Assert.True(screen.LastDownloadedFile_Lbl.Visible AndAlso screen.InstallTime_Lbl.Visible)
         Assert.Equal("u4i/u4index.unf", screen.LastDownloadedFile_Lbl.Text)
         Assert.Equal("0 min", screen.InstallTime_Lbl.Text)
-        screen.Close()
+        CloseWhenIdle(screen)
     End Sub
 
     <Fact>
@@ -45,6 +45,6 @@ Public Class UCAC4DownloadTests
         Assert.Contains("u4b/z003 could not be downloaded", messages(0))
         Assert.Equal({"z001", "z002"}, Directory.GetFiles(Path.Combine(folder, "u4b")).Select(Function(f) Path.GetFileName(f)).Where(Function(f) New FileInfo(Path.Combine(folder, "u4b", f)).Length > 0).OrderBy(Function(f) f))
         Assert.Equal("u4b/z002", screen.LastDownloadedFile_Lbl.Text)
-        screen.Close()
+        CloseWhenIdle(screen)
     End Sub
 End Class
