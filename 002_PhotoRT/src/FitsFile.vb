@@ -81,20 +81,23 @@ Public Class FitsFile
         Return HeaderNumber(seconds, "EXPOSURE", "EXPTIME")
     End Function
 
+    ''' <summary>A position in degrees from the numeric key, or else from the spaced key ("hh mm ss" or "dd mm ss") converted.</summary>
+    Private Function HeaderPosition(ByRef degrees As Double, key As String, spacedKey As String, convert As Func(Of String, Double)) As Boolean
+        If HeaderNumber(degrees, key) Then Return True
+        Dim spaced As String = MyFitsImage.Header.GetKeyValue(spacedKey)
+        If spaced = "" Then Return False
+        degrees = convert(spaced)
+        Return True
+    End Function
+
     ''' <summary>Right ascension in degrees, from RA or else OBJCTRA ("hh mm ss").</summary>
     Public Function RAd(ByRef degrees As Double) As Boolean
-        If HeaderNumber(degrees, "RA") Then Return True
-        If MyFitsImage.Header.GetKeyValue("OBJCTRA") = "" Then Return False
-        degrees = Base.ConvertSpaceDelimitedRAtoDegrees(MyFitsImage.Header.GetKeyValue("OBJCTRA"))
-        Return True
+        Return HeaderPosition(degrees, "RA", "OBJCTRA", AddressOf Base.ConvertSpaceDelimitedRAtoDegrees)
     End Function
 
     ''' <summary>Declination in degrees, from DEC or else OBJCTDEC ("dd mm ss").</summary>
     Public Function DEd(ByRef degrees As Double) As Boolean
-        If HeaderNumber(degrees, "DEC") Then Return True
-        If MyFitsImage.Header.GetKeyValue("OBJCTDEC") = "" Then Return False
-        degrees = Base.ConvertSpaceDelimitedDECtoDegrees(MyFitsImage.Header.GetKeyValue("OBJCTDEC"))
-        Return True
+        Return HeaderPosition(degrees, "DEC", "OBJCTDEC", AddressOf Base.ConvertSpaceDelimitedDECtoDegrees)
     End Function
 
     Public Function Filter(ByRef name As String) As Boolean
