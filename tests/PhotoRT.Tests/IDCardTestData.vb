@@ -66,11 +66,11 @@ Public Module IDCardTestData
         Return form.DGV.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells(0).Value)).ToArray()
     End Function
 
-    ''' <summary>Clicks a grid row the way the mouse does, with modifier keys held.</summary>
-    Public Sub ClickRow(form As IDCardManagerForm, row As Integer, Optional modifiers As Keys = Keys.None)
+    ''' <summary>Clicks a grid cell (of column 0 unless told) the way the mouse does, with modifier keys held.</summary>
+    Public Sub ClickRow(form As IDCardManagerForm, row As Integer, Optional modifiers As Keys = Keys.None, Optional column As Integer = 0, Optional button As MouseButtons = MouseButtons.Left)
         HoldModifiers(modifiers)
         Try
-            Dim args As New DataGridViewCellMouseEventArgs(0, row, 5, 5, New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+            Dim args As New DataGridViewCellMouseEventArgs(column, row, 5, 5, New MouseEventArgs(button, 1, 5, 5, 0))
             GetType(DataGridView).GetMethod("OnCellMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form.DGV, {args})
         Finally
             HoldModifiers(Keys.None)
