@@ -156,33 +156,40 @@ namespace ImageViewer
             // show scrollbars only if the image is loaded and it's in Normal Mode (which is the default)
             bool showBars = pbImage != null && pictureBox.SizeMode == PictureBoxSizeMode.Normal;
 
-            // show the scrollbar if the image width is larger than the control's width
-            hsBar.Visible = showBars && pbImage.Width > pictureBox.Width;
+            // show the scrollbar if the image width is larger than the visible area's width
+            bool showH = showBars && pbImage.Width > pictureBox.ClientSize.Width;
+            hsBar.Visible = showH;
 
             // same for the vertical scrollbar
-            vsBar.Visible = showBars && pbImage.Height > pictureBox.Height;
+            bool showV = showBars && pbImage.Height > pictureBox.ClientSize.Height;
+            vsBar.Visible = showV;
 
             //------------------------------------------------------------------
             //-----------Horizontal ScrollBar Properties -----------------------
 
             int imageWidth = pbImage == null ? 0 : pbImage.Width;
 
-            // set the maximum value for the horizontal scrollbar (width of image - width of visible area)
-            hsBar.Maximum = imageWidth - pictureBox.Width <= 0 ? 0 : imageWidth - pictureBox.Width;
+            // the bar reaches Maximum - LargeChange + 1: width of image - width of visible area (the
+            // bars lie over the picture box)
+            int hRange = Math.Max(0, imageWidth - pictureBox.ClientSize.Width + (showV ? vsBar.Width : 0));
 
             // set the large change to 10 percentage of the total area
-            hsBar.LargeChange = hsBar.Maximum / 10;
+            int hLarge = Math.Max(1, hRange / 10);
+            hsBar.LargeChange = hLarge;
+            hsBar.Maximum = hRange + hLarge - 1;
 
             //------------------------------------------------------------------
             //-----------Vertical ScrollBar Properties -----------------------
 
             int imageHeight = pbImage == null ? 0 : pbImage.Height;
 
-            // set the maximum value for the vertical scrollbar (height of image - height of visible area)
-            vsBar.Maximum = imageHeight - pictureBox.Height <= 0 ? 0 : imageHeight - pictureBox.Height;
+            // the bar reaches Maximum - LargeChange + 1: height of image - height of visible area
+            int vRange = Math.Max(0, imageHeight - pictureBox.ClientSize.Height + (showH ? hsBar.Height : 0));
 
             // set the large change to 10 percentage of the total area
-            vsBar.LargeChange = vsBar.Maximum / 10;
+            int vLarge = Math.Max(1, vRange / 10);
+            vsBar.LargeChange = vLarge;
+            vsBar.Maximum = vRange + vLarge - 1;
 
             // if the current value is outside the range, reset to minimum
             if (hsBar.Value < hsBar.Minimum || hsBar.Value > hsBar.Maximum)

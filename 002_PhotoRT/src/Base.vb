@@ -162,15 +162,14 @@ Public Module Base
     End Function
 
     ''' <summary>
-    ''' Writes the image at that BITPIX (0 = the writer's choice, 64-bit floating point); the header's
-    ''' BITPIX and BZERO follow what was written. 16-bit data from 0 to 65535 is written unsigned.
+    ''' Writes the image at that BITPIX (0 = the writer's choice, 64-bit floating point) when it holds
+    ''' the values exactly, otherwise at the smallest BITPIX that does; the header's BITPIX, BZERO and
+    ''' BSCALE follow what was written. 16-bit data from 0 to 65535 is written unsigned.
     ''' </summary>
     Public Sub FitsImage_WriteImage(PM As PersistentMemory, image As MyFITS.FITSImage, bitpix As Integer, fileName As String)
         Dim precision As TypeCode = BitpixToTypeCode(bitpix)
-        If bitpix = 16 Then
-            Dim pixels = image.Image.Cast(Of Double)()
-            If pixels.Min() < 0 OrElse pixels.Max() > 65535 Then precision = TypeCode.Int16
-        End If
+        Dim pixels As Double() = image.Image.Cast(Of Double)().ToArray()
+        If Not FitsBitpixOptimizer.Holds(precision, pixels) Then precision = FitsBitpixOptimizer.MinimalPrecision(pixels)
         image.WriteImage(fileName, precision, True)
     End Sub
 

@@ -44,7 +44,7 @@ namespace PhotoRT
 			Derotate_CB = new CheckBox { Text = "Derotate", Location = new Point(380, 214), AutoSize = true };
 			Calculate_Btn = new Button { Text = "Calculate", Location = new Point(442, 182), Size = new Size(120, 25) };
 			AdvancedFolder_GB = new GroupBox { Text = "Advanced folder mode", Location = new Point(12, 244), Size = new Size(550, 120) };
-			AdvancedFolder_SourceFolder_TB = new TextBox { Location = new Point(10, 20), Size = new Size(400, 20) };
+			AdvancedFolder_SourceFolder_TB = new TextBox { Location = new Point(10, 20), Size = new Size(400, 20), ReadOnly = true };
 			AdvancedFolder_SourceFolder_Btn = new Button { Text = "Source...", Location = new Point(420, 18), Size = new Size(120, 25) };
 			AdvancedFolder_DestinationFolder_TB = new TextBox { Location = new Point(10, 50), Size = new Size(400, 20) };
 			AdvancedFolder_DestinationFolder_Btn = new Button { Text = "Destination...", Location = new Point(420, 48), Size = new Size(120, 25) };

@@ -468,8 +468,8 @@ namespace PhotoRT
 			{
 				string[] Extensions = new[] { ".fts", ".fit", ".fits" };
 				// Extensions are compared in lower case, so .FIT and .Fits also match. Files are
-				// taken in the order Directory.GetFiles returns them.
-				string[] Files = Directory.GetFiles(Source).Where(F => Extensions.Contains(Path.GetExtension(F).ToLower())).ToArray();
+				// taken in name order.
+				string[] Files = Directory.GetFiles(Source).Where(F => Extensions.Contains(Path.GetExtension(F).ToLower())).OrderBy(F => F, StringComparer.OrdinalIgnoreCase).ToArray();
 				AdvancedFolder_FileCounter = 1;
 				AdvancedFolder_Aborted = false;
 

@@ -28,8 +28,10 @@ namespace ImageViewer.Tests
                 var vsBar = Field<VScrollBar>(viewer, "vsBar");
                 Assert.Same(bitmap, viewer.Picture);
                 Assert.True(hsBar.Visible && vsBar.Visible);
-                Assert.Equal(800 - pictureBox.Width, hsBar.Maximum);
-                Assert.Equal(600 - pictureBox.Height, vsBar.Maximum);
+                // A bar goes up to Maximum - LargeChange + 1: there the image's last column and row
+                // show beside the bars, which lie over the picture box.
+                Assert.Equal(800 - pictureBox.ClientSize.Width + vsBar.Width, hsBar.Maximum - hsBar.LargeChange + 1);
+                Assert.Equal(600 - pictureBox.ClientSize.Height + hsBar.Height, vsBar.Maximum - vsBar.LargeChange + 1);
 
                 // A scroll of the horizontal bar draws the image shifted left by the bar's value.
                 vsBar.Value = 30;

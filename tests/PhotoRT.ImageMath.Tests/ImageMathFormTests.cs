@@ -105,12 +105,21 @@ namespace PhotoRT.ImageMath.Tests
             Assert.Equal(exposure, result.Header.GetKeyValue("EXPOSURE"));
             Assert.Equal(jd, double.Parse(result.Header.GetKeyValue("JD"), CultureInfo.InvariantCulture), 6);
             Assert.Equal("Scope", result.Header.GetKeyValue("TELESCOP"));
+            Assert.Equal("16", result.Header.GetKeyValue("BITPIX"));
+        }
+
+        [Fact]
+        public void ASumBeyondSixteenBitsKeepsItsValues()
+        {
+            string[] files = Enumerable.Range(0, 3).Select(k => Write("b" + k + ".fit", Image(8, 8, (x, y) => 25000 + x + y))).ToArray();
+            FITSImage result = Calculate("Sum", files);
+            Assert.Equal(Image(8, 8, (x, y) => 75000 + 3 * (x + y)), result.Image);
+            Assert.Equal("32", result.Header.GetKeyValue("BITPIX"));
         }
 
         [Fact]
         public void NormalizeDividesEachFrameByItsMedian()
         {
-            main.PM.MainLevel.PreserveFitsFileSize = false;
             string[] files = new[] { 1, 2, 4 }.Select(k => Write("n" + k + ".fit", Image(8, 8, (x, y) => k * (100 + x + y)))).ToArray();
             Get<CheckBox>("Normalize_CB").Checked = true;
             FITSImage result = Calculate("Mean", files);
@@ -179,12 +188,14 @@ namespace PhotoRT.ImageMath.Tests
         }
 
         [Fact]
-        public void AdvancedFolderModeCombinesTheFolderInGroups()
+        public void AdvancedFolderModeCombinesTheFolderInGroupsByName()
         {
             FolderOfFive();
             Get<Button>("AdvancedFolder_Calculate_Btn").PerformClick();
-            string[] written = Directory.GetFiles(Path.Combine(folder, "combined")).Select(Path.GetFileName).OrderBy(n => n).ToArray();
-            Assert.Equal(new[] { "001_MathImage_Mean.fit", "002_MathImage_Mean.fit", "003_MathImage_Mean.fit" }, written);
+            string[] written = Directory.GetFiles(Path.Combine(folder, "combined")).OrderBy(n => n).ToArray();
+            Assert.Equal(new[] { "001_MathImage_Mean.fit", "002_MathImage_Mean.fit", "003_MathImage_Mean.fit" }, written.Select(Path.GetFileName));
+            // f0 + f1, f2 + f3, then f4 alone.
+            Assert.Equal(new double[] { 50, 250, 400 }, written.Select(f => new FITSImage(f, null, true, true, false, false).Image[0, 0]));
         }
 
         [Fact]

@@ -28,13 +28,15 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
-    Public Sub SettingsSurviveWriteAndReload()
-        Dim settings As New PersistentMemory
-        settings.Calibration.AdvancedFolderGrouping = 7
-        settings.IDCard.RaDePosition_StarName = "10.5 -20.25"
-        settings.WriteMemoryToFile(False)
-        Dim reloaded = PersistentMemory.Load()
-        Assert.Equal(7, reloaded.Calibration.AdvancedFolderGrouping)
-        Assert.Equal("10.5 -20.25", reloaded.IDCard.RaDePosition_StarName)
+    Public Sub SettingsSurviveClosingTheMainWindowAndANewStart()
+        File.Delete(PersistentMemory.SettingsFile)
+        Dim main = MainWindow()
+        main.PM.Calibration.AdvancedFolderGrouping = 7
+        main.PM.IDCard.RaDePosition_StarName = "10.5 -20.25"
+        main.Close()
+        Dim restarted = MainWindow()
+        Assert.NotSame(main, restarted)
+        Assert.Equal(7, restarted.PM.Calibration.AdvancedFolderGrouping)
+        Assert.Equal("10.5 -20.25", restarted.PM.IDCard.RaDePosition_StarName)
     End Sub
 End Class
