@@ -193,6 +193,8 @@ Public Class IDCardManagerForm
         ' Set gsc position and height
         CustomScrollBar1.Height = DGV.Height
         CustomScrollBar1.Left = DGV.Width
+        ' Rows beyond a smaller page would go on showing cards of the old one.
+        If DGV.RowCount > NbrAllowedRows Then DGV.RowCount = CInt(Max(0, NbrAllowedRows))
         ByPassResizeCall = True
         ' DGV_Populate may call DGV_SetHeight the first time it runs, and that sets Me.Height, so
         ' the resize guard is held around it.
@@ -250,6 +252,9 @@ Public Class IDCardManagerForm
 
         ' Give DGV correct width
         DGV_CalculateWidth()
+
+        ' Fit the rows to the form and put the buttons below them
+        PerformResize()
 
         ' Make sure that no rows are selected after initial DGV population
         DGV.ClearSelection()
@@ -1571,7 +1576,6 @@ Public Class IDCardManagerForm
                     StartIndexShown = index
                     mRowSelectionManager.Clear()
                     mRowSelectionManager.AddSelectedRow(DGV.Rows(0), StartIndexShown)
-                    mRowSelectionManager.HandleSelectedRows(NbrDictEntries - OldStartIndex, StartIndexShown, NbrAllowedRows)
                     DGV_Populate()
                     Exit Sub
                 End If
@@ -1602,6 +1606,8 @@ Public Class IDCardManagerForm
         If ByPassValueChanged Then
             Exit Sub
         End If
+        ' The designer and Initialize set the bar before the grid is set up.
+        If Not DGV_Initialized Then Exit Sub
         ' When every card already fits in the grid there is nothing to page, so scrollbar moves
         ' are ignored.
         If NbrDictEntries < NbrAllowedRows Then Exit Sub
@@ -1665,11 +1671,11 @@ Public Class IDCardManagerForm
         ' Set StartIndexShown to the requested value
         StartIndexShown = 0
 
-        ' Populate DGV
-        DGV_Populate()
-
         ' Clear expanded choice from Cand Star Selections DGV rows, if any exist
         If ClearSelectedRows Then mRowSelectionManager.Clear()
+
+        ' Populate DGV
+        DGV_Populate()
 
         CustomScrollBar1.Maximum = NbrDictEntries - NbrAllowedRows
 
@@ -1698,11 +1704,11 @@ Public Class IDCardManagerForm
         ' Set StartIndexShown to the requested value
         StartIndexShown = PhotoRT.mIDCardsMemory.IDCardDict.Count
 
-        ' Populate DGV
-        DGV_Populate()
-
         ' Clear expanded choice from Cand Star Selections DGV rows, if any exist
         If ClearSelectedRows Then mRowSelectionManager.Clear()
+
+        ' Populate DGV
+        DGV_Populate()
 
         ' Value 0 is the bottom page under the scrollbar's bottom-up mapping.
         CustomScrollBar1.Value = 0
@@ -2022,6 +2028,12 @@ Public Class IDCardManagerForm
                 End If
 
             Next
+
+            ' The highlight shows the stored selection, and the bar the page shown.
+            mRowSelectionManager.HandleSelectedRows(StartIndexShown, StartIndexShown, NbrAllowedRows)
+            ByPassValueChanged = True
+            CustomScrollBar1.Value = NbrDictEntries - StartIndexShown - NbrAllowedRows
+            ByPassValueChanged = False
 
             WaitCursor(False)
         Catch ex As Exception

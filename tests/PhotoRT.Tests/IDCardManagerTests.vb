@@ -18,8 +18,61 @@ Public Class IDCardManagerTests
         Assert.Equal("V" & (81 - rows).ToString("000"), ShownNames(form)(0))
         form.CustomScrollBar1.Value = form.CustomScrollBar1.Maximum
         Assert.Equal("V001", ShownNames(form)(0))
-        ' Left open: under Mono a closed manager that held more cards than a page still gets a
-        ' paint message, which ends the test host.
+        CloseWhenIdle(form)
+    End Sub
+
+    <Fact>
+    Public Sub AClickRightAfterOpeningAFullPageSelectsTheCard()
+        Dim folder = UseCards(ManyCards(60))
+        Dim form = OpenManager()
+        ClickRow(form, 2)
+        Dim messages = AnswerMessageBoxes(Sub() ClickMenu(form.Delete_DDBtn, "Complete ID Card"), "Yes")
+        Assert.Contains("1 ID Card will be deleted", messages.Single())
+        Assert.False(File.Exists(Path.Combine(folder, "V003.xml")))
+        Assert.Equal("V004", ShownNames(form)(2))
+        CloseWhenIdle(form)
+    End Sub
+
+    <Fact>
+    Public Sub EveryRowOfAPageShowsAboveTheButtons()
+        UseCards(ManyCards(60))
+        Dim form = OpenManager()
+        Assert.True(form.DGV.RowCount > 5)
+        Assert.Equal(form.DGV.RowCount, form.DGV.DisplayedRowCount(True))
+        Assert.True(form.Panel1.Top >= form.DGV.Bottom, form.Panel1.Top & " < " & form.DGV.Bottom)
+        CloseWhenIdle(form)
+    End Sub
+
+    <Fact>
+    Public Sub AfterTheScreenIsMadeShorterTheBarAndTheRowsAgree()
+        UseCards(ManyCards(60))
+        Dim form = OpenManager()
+        form.Height -= 10 * form.DGV.RowTemplate.Height
+        Dim rows As Integer = form.DGV.RowCount
+        Assert.Equal({"V001", "V" & rows.ToString("000")}, {ShownNames(form)(0), ShownNames(form).Last()})
+        Assert.Equal(60 - rows, form.CustomScrollBar1.Maximum)
+        Assert.Equal(form.CustomScrollBar1.Maximum, form.CustomScrollBar1.Value)
+        ' The down arrow moves one card down.
+        form.CustomScrollBar1.Value -= 1
+        Assert.Equal(Enumerable.Range(2, rows).Select(Function(i) "V" & i.ToString("000")), ShownNames(form))
+        CloseWhenIdle(form)
+    End Sub
+
+    ''' <summary>The grid rows highlighted, top to bottom.</summary>
+    Private Shared Function Highlighted(form As IDCardManagerForm) As Integer()
+        Return form.DGV.SelectedRows.Cast(Of DataGridViewRow)().Select(Function(r) r.Index).OrderBy(Function(i) i).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub TheHighlightShowsTheCardsTheNextActionActsOnAfterARefill()
+        UseCards(ManyCards(6))
+        Dim form = OpenManager()
+        ClickRow(form, 1)
+        ClickRow(form, 4, Keys.Control)
+        ClickMenu(form.SetStatus_DDBtn, "Inactive")
+        Assert.Equal({1, 4}, Highlighted(form))
+        Assert.Equal({"Active", "Inactive", "Active", "Active", "Inactive", "Active"}, form.DGV.Rows.Cast(Of DataGridViewRow)().Select(Function(r) CStr(r.Cells(1).Value)))
+        CloseWhenIdle(form)
     End Sub
 
     <Fact>
@@ -59,14 +112,15 @@ Public Class IDCardManagerTests
         form.Search_Btn.PerformClick()
         Dim names = ShownNames(form)
         Assert.Equal("V080", names.Last())
+        Assert.Equal({names.Length - 1}, Highlighted(form))
+        Assert.Equal(0, form.CustomScrollBar1.Value)
         ClickRow(form, names.Length - 2)
         Dim keys = Global.My.MyProject.Forms.PhotoRT.mIDCardsMemory.IDCardDict.Keys.ToList()
         Assert.Equal("V079", keys(SelectedIndices(form).Single()))
         form.Search_TB.Text = "no such star"
         Dim messages = AnswerMessageBoxes(Sub() form.Search_Btn.PerformClick())
         Assert.Contains("Target star not present in ID Cards Manager", messages.Single())
-        ' Left open: under Mono a closed manager that held more cards than a page still gets a
-        ' paint message, which ends the test host.
+        CloseWhenIdle(form)
     End Sub
 
     <Fact>
