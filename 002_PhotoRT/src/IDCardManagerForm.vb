@@ -112,6 +112,8 @@ Public Class IDCardManagerForm
 
     Private Sub Control_Click(ByVal sender As Object, ByVal e As System.EventArgs)
         Me.BringToFront()
+        ' The position dialog opened by the click (Sort by distance from...) stays in front.
+        If mLocationForm IsNot Nothing AndAlso Not mLocationForm.IsDisposed Then mLocationForm.BringToFront()
     End Sub
 
     ''' <summary>
@@ -227,6 +229,9 @@ Public Class IDCardManagerForm
 
     Public Sub Initialize()
 
+        ' Make the ID Cards folder and its Inactives folder on a first start
+        CreateSubfolderWithPermissionsOfParentFolder(PhotoRT.IDCardsFolder & "\Inactives")
+
         ' Set the proper form height
         DGV_SetHeight()
 
@@ -300,7 +305,7 @@ Public Class IDCardManagerForm
                 ' Clearing forces DGV_AddRow to rebuild the rows from row 0 for the restored,
                 ' longer list.
                 DGV.Rows.Clear()
-                DGV_UpdateCells()
+                DGV_ScrollToTop()
             End If
         Catch ex As Exception
 
@@ -354,7 +359,7 @@ Public Class IDCardManagerForm
             ' below the filtered ones.
             DGV.Rows.Clear()
 
-            DGV_UpdateCells()
+            DGV_ScrollToTop()
         Catch ex As Exception
 
         End Try

@@ -24,7 +24,7 @@ Public Class PersistentMemory
     End Class
 
     Public Class IDCardSettings
-        ''' <summary>"RA Dec" in decimal degrees, separated by one space.</summary>
+        ''' <summary>"RA Dec" in decimal degrees in the current culture, separated by one space.</summary>
         Public RaDePosition_StarName As String = "0 0"
         ''' <summary>The field of view in arcminutes, its roll angle in degrees.</summary>
         Public RaDePosition_FOVwidth As Double = 60

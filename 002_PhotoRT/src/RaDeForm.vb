@@ -3,8 +3,9 @@ Imports System.Globalization
 Namespace PhotoRT
 ''' <summary>
 ''' Asks the ID Card Manager for a sky position (and, in FOV mode, a field of view). OK stores the
-''' position in PM.IDCard.RaDePosition_StarName ("RA Dec" in decimal degrees) and the field in
-''' RaDePosition_FOVwidth/FOVheight/FOVroll, then calls the manager back.
+''' position in PM.IDCard.RaDePosition_StarName ("RA Dec" in decimal degrees, written in the
+''' current culture, as the manager reads it) and the field in RaDePosition_FOVwidth/FOVheight/
+''' FOVroll, then calls the manager back.
 ''' </summary>
 Public Class RaDeForm
     Inherits Form
@@ -45,9 +46,9 @@ Public Class RaDeForm
         Dim position As String() = settings.RaDePosition_StarName.Split(" "c)
         RA_TB.Text = position(0)
         Dec_TB.Text = If(position.Length > 1, position(1), "0")
-        FOVwidth_TB.Text = settings.RaDePosition_FOVwidth.ToString(CultureInfo.InvariantCulture)
-        FOVheight_TB.Text = settings.RaDePosition_FOVheight.ToString(CultureInfo.InvariantCulture)
-        FOVroll_TB.Text = settings.RaDePosition_FOVroll.ToString(CultureInfo.InvariantCulture)
+        FOVwidth_TB.Text = settings.RaDePosition_FOVwidth.ToString()
+        FOVheight_TB.Text = settings.RaDePosition_FOVheight.ToString()
+        FOVroll_TB.Text = settings.RaDePosition_FOVroll.ToString()
         For Each box As TextBox In {FOVwidth_TB, FOVheight_TB, FOVroll_TB}
             box.Enabled = FOVMode
         Next
@@ -58,14 +59,14 @@ Public Class RaDeForm
         Dim numbers As New List(Of Double)
         For Each box As TextBox In {RA_TB, Dec_TB, FOVwidth_TB, FOVheight_TB, FOVroll_TB}
             Dim value As Double
-            If Not Double.TryParse(box.Text, NumberStyles.Float, CultureInfo.InvariantCulture, value) Then
-                MsgBox("Enter a number (with a decimal point) in every box", MsgBoxStyle.Exclamation, "Zentatia")
+            If Not Double.TryParse(box.Text, NumberStyles.Float, CultureInfo.CurrentCulture, value) Then
+                MsgBox("Enter a number (with """ & CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator & """ as the decimal separator) in every box", MsgBoxStyle.Exclamation, "Zentatia")
                 Return
             End If
             numbers.Add(value)
         Next
         Dim settings = PhotoRT.PM.IDCard
-        settings.RaDePosition_StarName = numbers(0).ToString(CultureInfo.InvariantCulture) & " " & numbers(1).ToString(CultureInfo.InvariantCulture)
+        settings.RaDePosition_StarName = numbers(0).ToString() & " " & numbers(1).ToString()
         If FOVMode Then
             settings.RaDePosition_FOVwidth = numbers(2)
             settings.RaDePosition_FOVheight = numbers(3)

@@ -19,9 +19,10 @@ Public Class IDCardExchangeTests
         Return target
     End Function
 
-    ''' <summary>Imports with the given Import entry, answering the picker with source, into an empty IDCardsFolder.</summary>
-    Private Function Import(entry As String, source As String, ByRef messages As List(Of String), Optional answer As String = "") As String
+    ''' <summary>Imports with the given Import entry, answering the picker with source, into an empty IDCardsFolder (or, on a first start, none).</summary>
+    Private Function Import(entry As String, source As String, ByRef messages As List(Of String), Optional answer As String = "", Optional firstStart As Boolean = False) As String
         Dim folder = UseCards()
+        If firstStart Then Directory.Delete(folder, True)
         Dim form = OpenManager()
         SelectorAnswer = Function(title) source
         Try
@@ -48,6 +49,14 @@ Public Class IDCardExchangeTests
         Assert.True(File.Exists(Path.Combine(exported, "Inactives", "Z Dra.png")))
         Dim messages As List(Of String) = Nothing
         Dim folder = Import("From folder...", exported, messages)
+        Assert.Contains("Successfully imported 2 ID Cards", messages.Single())
+        AssertBothCardsImported(folder)
+    End Sub
+
+    <Fact>
+    Public Sub ImportOnAFirstStartMakesTheCardFolders()
+        Dim messages As List(Of String) = Nothing
+        Dim folder = Import("From folder...", Export("To folder..."), messages, firstStart:=True)
         Assert.Contains("Successfully imported 2 ID Cards", messages.Single())
         AssertBothCardsImported(folder)
     End Sub

@@ -1,10 +1,11 @@
+Imports System.Globalization
 Imports System.Xml.Linq
 
 ''' <summary>The ID Card Manager's jobs that need a position: sort by distance, the FOV filter and the AUID lookup.</summary>
 Public Class IDCardPositionTests
     ''' <summary>Fills the position dialog the manager opened and clicks OK.</summary>
     Private Sub AnswerPosition(ParamArray values As String())
-        Dim dialog = MainWindow().MdiChildren.OfType(Of RaDeForm)().Last()
+        Dim dialog = Global.My.MyProject.Forms.PhotoRT.MdiChildren.OfType(Of RaDeForm)().Last()
         Dim boxes = {dialog.RA_TB, dialog.Dec_TB, dialog.FOVwidth_TB, dialog.FOVheight_TB, dialog.FOVroll_TB}
         For i As Integer = 0 To values.Length - 1
             boxes(i).Text = values(i)
@@ -12,14 +13,19 @@ Public Class IDCardPositionTests
         dialog.OK_Btn.PerformClick()
     End Sub
 
-    <Fact>
-    Public Sub SortByDistanceShowsTheNearestFirst()
+    <Theory>
+    <InlineData("", "100.5")>
+    <InlineData("de-DE", "100,5")>
+    Public Sub SortByDistanceShowsTheNearestFirstInTheUsersLocale(culture As String, ra As String)
         UseCards(Card("Far", 150, 20), Card("Near", 100.5, 20), Card("Middle", 103, 21))
         Dim form = OpenManager()
+        Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo(culture)
         form.SortByDistanceFrom_Btn.PerformClick()
-        AnswerPosition("100", "20")
+        ' The position dialog is the front window.
+        Assert.IsType(Of RaDeForm)(form.Parent.Controls(0))
+        Assert.Empty(AnswerMessageBoxes(Sub() AnswerPosition(ra, "20")))
         Assert.Equal({"Near", "Middle", "Far"}, ShownNames(form))
-        Assert.Equal("100 20", MainWindow().PM.IDCard.RaDePosition_StarName)
+        Assert.Equal(ra & " 20", MainWindow().PM.IDCard.RaDePosition_StarName)
         CloseWhenIdle(form)
     End Sub
 
@@ -33,6 +39,25 @@ Public Class IDCardPositionTests
         Assert.Equal({"North"}, ShownNames(form).Where(Function(n) n <> ""))
         ClickMenu(form.Filter_DDBtn, "Off")
         Assert.Equal({"East", "Far", "North"}, ShownNames(form))
+        CloseWhenIdle(form)
+    End Sub
+
+    <Fact>
+    Public Sub ASelectionMadeBeforeTheFovFilterExportsNoOtherCard()
+        UseCards(Card("A In", 100, 20), Card("B Out", 150, 20), Card("C In", 100, 20.1))
+        Dim form = OpenManager()
+        ClickRow(form, 1)
+        ClickMenu(form.Filter_DDBtn, "ID Cards in FOV...")
+        AnswerPosition("100", "20", "30", "30", "0")
+        Assert.Equal({"A In", "C In"}, ShownNames(form).Where(Function(n) n <> ""))
+        Dim target = NewFolder()
+        SelectorAnswer = Function(title) target
+        Try
+            AnswerMessageBoxes(Sub() ClickMenu(form.Export_DDBtn, "To folder..."))
+        Finally
+            SelectorAnswer = Nothing
+        End Try
+        Assert.Empty(Directory.GetFiles(target))
         CloseWhenIdle(form)
     End Sub
 
