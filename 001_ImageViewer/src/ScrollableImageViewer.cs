@@ -118,7 +118,7 @@ namespace ImageViewer
             {
                 // The offsets are the negated bar values, so a bar value of 120 draws the image
                 // 120 px left and shows image column 120 at the left edge. A 1000 px wide image in
-                // a 756 px box gives a range of 0..244.
+                // a 756 px box (754 px inside its frame) gives a range of 0..246.
                 lastXval = -e.NewValue;
                 lastYval = -vsBar.Value;
 

@@ -179,8 +179,8 @@ Public Class IDCardManagerForm
         ' Set the number of rows that can be shown in the DGV
         NbrAllowedRows = CInt(Min(CDbl(DGV.Height) / CDbl(rowHeight) - 1, NbrDictEntries))
 
-        ' Adjust DGV.Height so that it exactly fits the required number of rows
-        Dim AdjustedHeight As Integer = (NbrAllowedRows + 1) * rowHeight
+        ' Adjust DGV.Height so that it exactly fits the required number of rows, the header and the border
+        Dim AdjustedHeight As Integer = NbrAllowedRows * rowHeight + DGV.ColumnHeadersHeight + DGV.Height - DGV.ClientSize.Height
         DGV.Height = AdjustedHeight
         Panel1.Top = DGV.Height
 

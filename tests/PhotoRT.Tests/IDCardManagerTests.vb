@@ -38,7 +38,7 @@ Public Class IDCardManagerTests
         UseCards(ManyCards(60))
         Dim form = OpenManager()
         Assert.True(form.DGV.RowCount > 5)
-        Assert.Equal(form.DGV.RowCount, form.DGV.DisplayedRowCount(True))
+        Assert.Equal(form.DGV.RowCount, form.DGV.DisplayedRowCount(False))
         Assert.True(form.Panel1.Top >= form.DGV.Bottom, form.Panel1.Top & " < " & form.DGV.Bottom)
         CloseWhenIdle(form)
     End Sub
