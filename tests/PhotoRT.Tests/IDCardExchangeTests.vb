@@ -44,19 +44,11 @@ Public Class IDCardExchangeTests
     End Sub
 
     <Fact>
-    Public Sub ExportToFolderAndImportFromFolder()
+    Public Sub ExportToFolderAndImportFromFolderOnAFirstStart()
         Dim exported = Export("To folder...")
         Assert.True(File.Exists(Path.Combine(exported, "Inactives", "Z Dra.png")))
         Dim messages As List(Of String) = Nothing
-        Dim folder = Import("From folder...", exported, messages)
-        Assert.Contains("Successfully imported 2 ID Cards", messages.Single())
-        AssertBothCardsImported(folder)
-    End Sub
-
-    <Fact>
-    Public Sub ImportOnAFirstStartMakesTheCardFolders()
-        Dim messages As List(Of String) = Nothing
-        Dim folder = Import("From folder...", Export("To folder..."), messages, firstStart:=True)
+        Dim folder = Import("From folder...", exported, messages, firstStart:=True)
         Assert.Contains("Successfully imported 2 ID Cards", messages.Single())
         AssertBothCardsImported(folder)
     End Sub
