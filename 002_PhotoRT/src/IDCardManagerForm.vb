@@ -66,7 +66,8 @@ Public Class IDCardManagerForm
     Private ByPassResizeCall As Boolean = False
     Private OldStartIndex As Integer = -1
     ''' <summary>
-    ''' Set after the first row is filled so DGV_SetHeight is never repeated by later refills.
+    ''' Set once Initialize (or else the first filled row) has sized the form, so DGV_SetHeight is never
+    ''' repeated by later refills.
     ''' </summary>
     Private DGVHeightSet As Boolean = False
     ''' <summary>
@@ -232,8 +233,9 @@ Public Class IDCardManagerForm
         ' Make the ID Cards folder and its Inactives folder on a first start
         CreateSubfolderWithPermissionsOfParentFolder(PhotoRT.IDCardsFolder & "\Inactives")
 
-        ' Set the proper form height
+        ' Set the proper form height; a list that starts empty must not size it again at its first row
         DGV_SetHeight()
+        DGVHeightSet = True
 
         ' Position the form within Zentatia main form
         ParentChildWindowPlacement(PhotoRT, Me, eWindowPlacementMethod.cTopLeftPlacement)
@@ -1705,6 +1707,12 @@ Public Class IDCardManagerForm
     End Sub
 
     Private Sub DGV_ScrollToBottom(Optional ClearSelectedRows As Boolean = True)
+
+        ' As in DGV_ScrollToTop, a form sized for no cards recomputes its rows and the scrollbar first.
+        If NbrDictEntries = 0 Then
+            NbrDictEntries = PhotoRT.mIDCardsMemory.IDCardDict.Count
+            PerformResize()
+        End If
 
         ' Set StartIndexShown to the requested value
         StartIndexShown = PhotoRT.mIDCardsMemory.IDCardDict.Count

@@ -19,6 +19,9 @@ Public Class IDCardExchangeTests
         Return target
     End Function
 
+    ''' <summary>The names in the rows the grid displayed whole after the last import.</summary>
+    Private importedShown As String()
+
     ''' <summary>Imports with the given Import entry, answering the picker with source, into an empty IDCardsFolder (or, on a first start, none).</summary>
     Private Function Import(entry As String, source As String, ByRef messages As List(Of String), Optional answer As String = "", Optional firstStart As Boolean = False) As String
         Dim folder = UseCards()
@@ -27,6 +30,7 @@ Public Class IDCardExchangeTests
         SelectorAnswer = Function(title) source
         Try
             messages = AnswerMessageBoxes(Sub() ClickMenu(form.Import_DDBtn, entry), answer)
+            importedShown = ShownNames(form).Take(form.DGV.DisplayedRowCount(False)).ToArray()
         Finally
             SelectorAnswer = Nothing
             CloseWhenIdle(form)
@@ -38,6 +42,7 @@ Public Class IDCardExchangeTests
         Dim cards = MainWindow().mIDCardsMemory.IDCardDict
         Assert.True(cards("RR Lyr").Active)
         Assert.False(cards("Z Dra").Active)
+        Assert.Equal({"RR Lyr", "Z Dra"}, importedShown.OrderBy(Function(n) n))
         For Each file In {"RR Lyr.xml", "RR Lyr.png", Path.Combine("Inactives", "Z Dra.xml"), Path.Combine("Inactives", "Z Dra.png")}
             Assert.True(IO.File.Exists(Path.Combine(folder, file)), file)
         Next
