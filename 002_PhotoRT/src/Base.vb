@@ -163,13 +163,14 @@ Public Module Base
 
     ''' <summary>
     ''' Writes the image at that BITPIX (0 = the writer's choice, 64-bit floating point) when it holds
-    ''' the values exactly, otherwise at the smallest BITPIX that does; the header's BITPIX, BZERO and
-    ''' BSCALE follow what was written. 16-bit data from 0 to 65535 is written unsigned.
+    ''' the values (-32 holds all within its range; an integer BITPIX only whole values in its range),
+    ''' otherwise at the smallest BITPIX that does, so fractions go to -32; the header's BITPIX, BZERO
+    ''' and BSCALE follow what was written. 16-bit data from 0 to 65535 is written unsigned.
     ''' </summary>
     Public Sub FitsImage_WriteImage(PM As PersistentMemory, image As MyFITS.FITSImage, bitpix As Integer, fileName As String)
         Dim precision As TypeCode = BitpixToTypeCode(bitpix)
         Dim pixels As Double() = image.Image.Cast(Of Double)().ToArray()
-        If Not FitsBitpixOptimizer.Holds(precision, pixels) Then precision = FitsBitpixOptimizer.MinimalPrecision(pixels)
+        If Not FitsBitpixOptimizer.Holds(precision, pixels, False) Then precision = FitsBitpixOptimizer.MinimalPrecision(pixels, False)
         image.WriteImage(fileName, precision, True)
     End Sub
 

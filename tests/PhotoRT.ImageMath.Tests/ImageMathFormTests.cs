@@ -54,13 +54,15 @@ namespace PhotoRT.ImageMath.Tests
             return image;
         }
 
-        private string Write(string name, double[,] pixels, params string[] keys)
+        private string Write(string name, double[,] pixels, params string[] keys) => Write(TypeCode.UInt16, name, pixels, keys);
+
+        private string Write(TypeCode precision, string name, double[,] pixels, params string[] keys)
         {
             string file = Path.Combine(folder, name);
             var fits = new FITSImage(file, true);
             fits.SetImage(pixels);
             for (int i = 0; i < keys.Length; i += 2) fits.Header.SetKey(keys[i], keys[i + 1]);
-            fits.WriteImage(file, TypeCode.UInt16, false);
+            fits.WriteImage(file, precision, false);
             return file;
         }
 
@@ -115,6 +117,18 @@ namespace PhotoRT.ImageMath.Tests
             FITSImage result = Calculate("Sum", files);
             Assert.Equal(Image(8, 8, (x, y) => 75000 + 3 * (x + y)), result.Image);
             Assert.Equal("32", result.Header.GetKeyValue("BITPIX"));
+        }
+
+        // A Mean of -32 frames stays -32; a Mean of 16-bit frames with fractions (1000, 1001, 1001) is -32 and keeps them.
+        [Theory]
+        [InlineData(TypeCode.Single, 0.5)]
+        [InlineData(TypeCode.UInt16, 1)]
+        public void FractionalMeansAreWrittenAtMinus32(TypeCode precision, double step)
+        {
+            string[] files = new[] { 0, 1, 1 }.Select((k, i) => Write(precision, "m" + i + ".fit", Image(8, 8, (x, y) => 1000 + k * step + x + y))).ToArray();
+            FITSImage result = Calculate("Mean", files);
+            Assert.Equal("-32", result.Header.GetKeyValue("BITPIX"));
+            Assert.Equal(1009 + 2 * step / 3, result.Image[4, 5], 3);
         }
 
         [Fact]
