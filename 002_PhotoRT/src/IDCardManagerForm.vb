@@ -1666,14 +1666,20 @@ Public Class IDCardManagerForm
         Application.DoEvents()
     End Sub
 
-    Public Sub DGV_ScrollToTop(Optional ClearSelectedRows As Boolean = True)
-
-        ' If the count was 0 when the form was sized, the rows and the scrollbar are recomputed
-        ' before paging.
+    ''' <summary>
+    ''' If the count was 0 when the form was sized, the rows and the scrollbar are recomputed
+    ''' before paging.
+    ''' </summary>
+    Private Sub ResizeIfSizedForNoCards()
         If NbrDictEntries = 0 Then
             NbrDictEntries = PhotoRT.mIDCardsMemory.IDCardDict.Count
             PerformResize()
         End If
+    End Sub
+
+    Public Sub DGV_ScrollToTop(Optional ClearSelectedRows As Boolean = True)
+
+        ResizeIfSizedForNoCards()
 
         ' Set StartIndexShown to the requested value
         StartIndexShown = 0
@@ -1708,11 +1714,7 @@ Public Class IDCardManagerForm
 
     Private Sub DGV_ScrollToBottom(Optional ClearSelectedRows As Boolean = True)
 
-        ' As in DGV_ScrollToTop, a form sized for no cards recomputes its rows and the scrollbar first.
-        If NbrDictEntries = 0 Then
-            NbrDictEntries = PhotoRT.mIDCardsMemory.IDCardDict.Count
-            PerformResize()
-        End If
+        ResizeIfSizedForNoCards()
 
         ' Set StartIndexShown to the requested value
         StartIndexShown = PhotoRT.mIDCardsMemory.IDCardDict.Count
