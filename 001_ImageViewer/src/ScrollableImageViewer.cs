@@ -25,9 +25,14 @@ namespace ImageViewer
 
         /// <summary>
         /// An empty path or a missing file passes null, so the control starts with no picture
-        /// instead of throwing.
+        /// instead of throwing. The image loaded here is the control's own and is disposed with it,
+        /// which releases the file.
         /// </summary>
-        public ScrollableImageViewer(string imageFilePath) : this(!string.IsNullOrEmpty(imageFilePath) && File.Exists(imageFilePath) ? Image.FromFile(imageFilePath) : null) { }
+        public ScrollableImageViewer(string imageFilePath) : this(!string.IsNullOrEmpty(imageFilePath) && File.Exists(imageFilePath) ? Image.FromFile(imageFilePath) : null)
+        {
+            Image loaded = pbImage;
+            Disposed += (sender, e) => loaded?.Dispose();
+        }
 
         /// <summary>
         /// Constructor that accepts an image object

@@ -90,7 +90,7 @@ Public Class AstrometryNetSolver_web : Inherits AstrometricSolverBase
 
     ''' <summary>
     ''' The file name is sent as the "url" parameter, so it must be reachable by the web service.
-    ''' Returns False when the login fails or any step throws.
+    ''' Returns False when the login fails, the upload is refused or any step throws.
     ''' </summary>
     Overrides Function Solve(ParentFitsFile As FitsFile, mFitsImage As MyFITS.FITSImage, RAhours As Double, DECdegrees As Double) As Boolean
         Dim fn As String = ParentFitsFile.FileName
@@ -102,8 +102,9 @@ Public Class AstrometryNetSolver_web : Inherits AstrometricSolverBase
             End If
 
             Dim result As UploadResult = UploadImage(fn, RAhours, DECdegrees)
+            If Not result.Success Then ErrorMessage = result.ErrorMessage
 
-            Return True
+            Return result.Success
 
         Catch ex As Exception
             Return False
@@ -126,11 +127,11 @@ Public Class AstrometryNetSolver_web : Inherits AstrometricSolverBase
             Dim uploadParams As New Dictionary(Of String, String) From {
                 {"url", imagePath},
                 {"session", SessionId},
-                {"scale_lower", scalelower.ToString()},  ' Convert double to string
-                {"scale_upper", scaleupper.ToString()},  ' Convert double to string
-                {"center_ra", centerRa.ToString()},      ' Convert double to string
-                {"center_dec", dec.ToString()},          ' Convert double to string
-                {"radius", radius.ToString()}            ' Convert double to string
+                {"scale_lower", scalelower.ToString(Globalization.CultureInfo.InvariantCulture)},  ' Convert double to string
+                {"scale_upper", scaleupper.ToString(Globalization.CultureInfo.InvariantCulture)},  ' Convert double to string
+                {"center_ra", centerRa.ToString(Globalization.CultureInfo.InvariantCulture)},      ' Convert double to string
+                {"center_dec", dec.ToString(Globalization.CultureInfo.InvariantCulture)},          ' Convert double to string
+                {"radius", radius.ToString(Globalization.CultureInfo.InvariantCulture)}            ' Convert double to string
             }
 
             ' Send the request asynchronously.
@@ -177,11 +178,11 @@ Public Class AstrometryNetSolver_web : Inherits AstrometricSolverBase
         Dim uploadParams As New Dictionary(Of String, String) From {
                 {"session", SessionId},
                 {"url", imagePath},
-                {"scale_lower", scalelower.ToString()},  ' Convert double to string
-                {"scale_upper", scaleupper.ToString()},  ' Convert double to string
-                {"center_ra", centerRa.ToString()},      ' Convert double to string
-                {"center_dec", dec.ToString()},          ' Convert double to string
-                {"radius", radius.ToString()}            ' Convert double to string
+                {"scale_lower", scalelower.ToString(Globalization.CultureInfo.InvariantCulture)},  ' Convert double to string
+                {"scale_upper", scaleupper.ToString(Globalization.CultureInfo.InvariantCulture)},  ' Convert double to string
+                {"center_ra", centerRa.ToString(Globalization.CultureInfo.InvariantCulture)},      ' Convert double to string
+                {"center_dec", dec.ToString(Globalization.CultureInfo.InvariantCulture)},          ' Convert double to string
+                {"radius", radius.ToString(Globalization.CultureInfo.InvariantCulture)}            ' Convert double to string
         }
 
         Dim result As UploadResult = SendRequest("url_upload", uploadParams)

@@ -66,7 +66,7 @@ Public Class EmailProcessor
             End Using
 
         Catch ex As System.Exception
-
+            Logger.Log(Logger.LogType.ErrorM, "EmailProcessor - ProcessEmails failed:", ex)
         End Try
     End Sub
 

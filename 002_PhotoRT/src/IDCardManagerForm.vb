@@ -705,6 +705,9 @@ Public Class IDCardManagerForm
 
             Next
 
+            ' The deleted cards' indices now point at other cards.
+            mRowSelectionManager.Clear()
+
             If ChangeMade Then
                 DGV_Populate()
                 ' Save mIDCardsMemory to file
@@ -742,7 +745,8 @@ Public Class IDCardManagerForm
                 Dim theStarName As String = theIDCard.TargetName
                 Dim isActive As Boolean = theIDCard.Active
 
-                ' Remove the selected Ref star from the IDCard's ListOfRefStars
+                ' Remove the selected Ref star from the IDCard's ListOfRefStars; a card without any is passed over
+                If theIDCard.ListOfRefStars.Count = 0 Then Continue For
                 theIDCard.ListOfRefStars.Remove(theIDCard.ListOfRefStars.Item(0))
                 ' Update the IDCard in mIDCardsMemory 
                 PhotoRT.mIDCardsMemory.UpdateIDCardRefStars(theStarName, theIDCard.ListOfRefStars)
@@ -844,7 +848,8 @@ Public Class IDCardManagerForm
                 Dim theStarName As String = theIDCard.TargetName
                 Dim isActive As Boolean = theIDCard.Active
 
-                ' Remove the selected Comp star from the IDCard's ListOfCompStars
+                ' Remove the selected Comp star from the IDCard's ListOfCompStars; a card without any is passed over
+                If theIDCard.ListOfCompStars.Count = 0 Then Continue For
                 theIDCard.ListOfCompStars.Remove(theIDCard.ListOfCompStars.Item(0))
                 ' Update the IDCard in mIDCardsMemory 
                 PhotoRT.mIDCardsMemory.UpdateIDCardCompStars(theStarName, theIDCard.ListOfCompStars)
@@ -2233,9 +2238,8 @@ Public Class IDCardManagerForm
             StartIndexShown += NbrAllowedRows
         End If
         StartIndexShown = CInt(Max(0, StartIndexShown))
-        ' The upper clamp allows StartIndexShown = NbrDictEntries; the Max(0, ...) below keeps
-        ' Value in range, and DGV_Populate clamps the window.
-        StartIndexShown = CInt(Min(NbrDictEntries, StartIndexShown))
+        ' The upper clamp is the last page's start, so Value stays in range and matches the page.
+        StartIndexShown = CInt(Min(NbrDictEntries - NbrAllowedRows, StartIndexShown))
 
         CustomScrollBar1.Value = CInt(Max(0, NbrDictEntries - StartIndexShown - NbrAllowedRows))
     End Sub

@@ -211,7 +211,8 @@ namespace PhotoRT
 			double FileExposure = 0d;
 			foreach (string Filename in Filenames)
 			{
-				var FITSFile = new FitsFile(false);
+				// The file is released even when loading or a header read throws.
+				using (var FITSFile = new FitsFile(false))
 				{
 					string FileToLoad = Filename;
 					bool withBlock1 = false;
@@ -229,7 +230,6 @@ namespace PhotoRT
 						FITSFile.DEd(ref DE);
 					JDStart += FileJDStart;
 					Exposure += FileExposure;
-					FITSFile.Dispose();
 				}
 				{
 					var withBlock5 = Conversions.ToString(MathMethod_CB.SelectedItem);
@@ -344,6 +344,7 @@ namespace PhotoRT
 			string Filter = default;
 			if (FITSFile1.Filter(ref Filter))
 				FITS.Header.SetKey("FILTER", Filter);
+			FITSFile1.Dispose();
 			FITSFile1 = null;
 			int WriteBITPIX = 0;
 			if (My.MyProject.Forms.PhotoRT.PM.MainLevel.PreserveFitsFileSize)
@@ -519,6 +520,8 @@ namespace PhotoRT
 			}
 			catch (Exception ex)
 			{
+				My.MyProject.Forms.PhotoRT.WriteStatus(this, "ImageMathForm - ProcessFilesInGroups failed: " + ex.Message, false, 1);
+				Logger.Log(Logger.LogType.ErrorM, "ImageMathForm - ProcessFilesInGroups failed: " + ex.Message, null);
 				Base.WaitCursor(false);
 			}
 

@@ -925,7 +925,8 @@ namespace MyFITS
 
             // Now for time of day
             string[] thisTimeDayFraction = utime.Split(new string[] { "-", ":" }, StringSplitOptions.RemoveEmptyEntries);
-            double dayFraction = Convert.ToDouble(thisTimeDayFraction[0]) / 24 + Convert.ToDouble(thisTimeDayFraction[1]) / 24 / 60 + Convert.ToDouble(thisTimeDayFraction[2]) / 24 / 3600;
+            // The time is written with a dot, whatever the culture.
+            double dayFraction = Convert.ToDouble(thisTimeDayFraction[0], System.Globalization.CultureInfo.InvariantCulture) / 24 + Convert.ToDouble(thisTimeDayFraction[1], System.Globalization.CultureInfo.InvariantCulture) / 24 / 60 + Convert.ToDouble(thisTimeDayFraction[2], System.Globalization.CultureInfo.InvariantCulture) / 24 / 3600;
             yearpointyear = yearpointyear + dayFraction / yearamount;
             // The day count is added to the base at the start of 1583, which ends in .5
             // (midnight).

@@ -286,16 +286,15 @@ namespace MyFITS
 
             alglib.matinvreport mtrxRep;
             int info;
-            // Inverted in place; info reports whether inversion succeeded, but it is not checked,
-            // so a singular matrix still reaches the square roots below.
+            // Inverted in place; info is 1 when inversion succeeded.
             alglib.rmatrixinverse(ref mtrx, out info, out mtrxRep);
 
             double[] param_errs = new double[p.Length];
             for (int d = 0; d < p.Length; d++)
             {
                 // Each error is the square root of a diagonal entry of the inverse; a negative
-                // diagonal gives NaN for that parameter.
-                param_errs[d] = System.Math.Sqrt(mtrx[d, d]);
+                // diagonal, or a matrix that could not be inverted, gives NaN for that parameter.
+                param_errs[d] = info == 1 ? System.Math.Sqrt(mtrx[d, d]) : double.NaN;
             }
             return param_errs;
         }

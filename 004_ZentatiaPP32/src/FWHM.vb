@@ -190,7 +190,7 @@ NextTempAvgLoop:
                 ' FWHM typically calculated using the left and right half of the star average, but if the subimage is too small on the left side 
                 ' you get bogus results. 
                 ' the left side is used here
-                For I As Integer = 0 To OptimalBoxSize - 1
+                For I As Integer = 0 To OptimalBoxSize
                     ' The background is already subtracted, so this keeps pixels originally above
                     ' twice AvgSubBG. With a background of 500, a raw value must exceed 1000.
                     If SubImage(I, SigImageX) > (AvgSubBG * 1) Then
@@ -235,7 +235,7 @@ NextTempAvgLoop:
                 Dim PY As New List(Of Double)
                 Dim WY As Double = 0.0
                 Dim NY As Integer = 0
-                For I As Integer = 0 To OptimalBoxSize - 1
+                For I As Integer = 0 To OptimalBoxSize
                     If SubImage(SigImageY, I) > (AvgSubBG * 1) Then
                         ' PY decreases with increased distance to the left of PeakImage
                         If NY = 0 Then

@@ -73,7 +73,7 @@ Module PinPoint32
             Next
 
             ' With fewer than two arguments this throws, and the outer Catch ends the run without
-            ' writing any result file.
+            ' writing any result file; a later failure writes its message there.
             Command = Arguments(1)
             FitsFilePath = Arguments(2)
             ' The caller finds the outcome beside the FITS image, in PinPoint32result.txt.
@@ -111,7 +111,8 @@ Module PinPoint32
             End Select
 
         Catch ex As Exception
-
+            ' The caller learns the cause from the result file, once its path is known.
+            If OutputFile <> "" Then WriteToOutputFile(ex.Message)
         End Try
 
     End Sub

@@ -235,6 +235,7 @@ Public Class PinPoint32Solver
             Return result
 
         Catch ex As Exception
+            ErrorMessage = "WriteWCSandEXSfiles failed: " & ex.Message
             Return False
         End Try
     End Function

@@ -68,6 +68,7 @@ Public Class PinPoint32Solver
 
                 If Not PinPoint_SolveSuccess Then
                     ErrorMessage = "Solve operation failed"
+                    PP_PlateSolver.DetachFITS()
                     Return False
                 End If
 
@@ -93,7 +94,7 @@ Public Class PinPoint32Solver
                 PinPoint_SolveSuccess = PinPoint_SolveSuccess AndAlso WriteWCSandEXSfiles() ' The wcs file contains the astrometric solution and EXS files contain fwhm
                 ' Detached only now: WriteWCSandEXSfiles extracts the stars from the attached image.
                 PP_PlateSolver.DetachFITS()
-                If Not PinPoint_SolveSuccess Then ErrorMessage = "WriteWCSandEXSfiles failed"
+                If Not PinPoint_SolveSuccess AndAlso ErrorMessage = "" Then ErrorMessage = "WriteWCSandEXSfiles failed"
                 Return PinPoint_SolveSuccess
 
             Catch ex As Exception
@@ -238,6 +239,7 @@ Public Class PinPoint32Solver
             ' Success of the whole call depends on the extracted stars being saved.
             Return mFitsFile.SaveExtractedStars
         Catch ex As Exception
+            ErrorMessage = "WriteWCSandEXSfiles failed: " & ex.Message
             Return False
         End Try
     End Function

@@ -109,6 +109,8 @@ namespace MyFITS.Tests
             var inverse = MathNet.Numerics.LinearAlgebra.Matrix<double>.Build.DenseOfArray(hessian).Inverse();
             double[] errors = MyMath.Moffat_2D_param_err(p, x, x, z);
             for (int k = 1; k <= 2; k++) Assert.Equal(1, errors[k] / Math.Sqrt(inverse[k, k]), 4);
+            // A parameter count with no model leaves nothing to invert: no error is known.
+            Assert.All(MyMath.Moffat_2D_param_err(new double[5], x, x, z), e => Assert.True(double.IsNaN(e)));
         }
 
         [Fact]
@@ -144,6 +146,10 @@ namespace MyFITS.Tests
         public void TimeAndAstrometry()
         {
             Assert.Equal(2451545.0, MyMath.DateToJD("2000-01-01", "12:00:00"), 6);
+            // Fractional seconds are read with a dot whatever the culture.
+            Thread.CurrentThread.CurrentCulture = new CultureInfo("de-DE");
+            Assert.Equal(2451545.0 + 0.5 / 86400, MyMath.DateToJD("2000-01-01", "12:00:00.5"), 7);
+            Thread.CurrentThread.CurrentCulture = CultureInfo.InvariantCulture;
             // The Sun is near RA 281, Dec -23 on 2000-01-01: a star opposite it gets the full light
             // time of about 8.2 minutes (positive), a star beside it the same with the opposite sign.
             double opposite = MyMath.BarycentricJulianDayCorrection(2451545.0, 101, 23, true);

@@ -210,6 +210,10 @@ namespace PhotoRT.ImageMath.Tests
             Assert.Equal(new[] { "001_MathImage_Mean.fit", "002_MathImage_Mean.fit", "003_MathImage_Mean.fit" }, written.Select(Path.GetFileName));
             // f0 + f1, f2 + f3, then f4 alone.
             Assert.Equal(new double[] { 50, 250, 400 }, written.Select(f => new FITSImage(f, null, true, true, false, false).Image[0, 0]));
+            // A missing source folder is reported in the status bar.
+            main.PM.Calibration.AdvancedFolderSource = Path.Combine(folder, "missing");
+            Get<Button>("AdvancedFolder_Calculate_Btn").PerformClick();
+            Assert.StartsWith("ImageMathForm - ProcessFilesInGroups failed", main.Controls.OfType<StatusStrip>().Single().Items[1].Text);
         }
 
         [Fact]

@@ -53,6 +53,18 @@ Public Class FitsFileTests
         Assert.Equal(New Integer() {8, 8}, {grey.GetLength(0), grey.GetLength(1)})
         Assert.InRange(grey(3, 3), 1333.3 * 0.93, 1333.3 * 0.95)
         Assert.Equal(grey(3, 3), grey(4, 4))
+        ' An RGGB mosaic (R 1000, G 2000, B 3000) with one bright 2x2 cell at 6..7: each window takes
+        ' its colours from their own sites, so the grey is flat away from the cell, and it peaks at
+        ' the cell's first pixel.
+        Dim mosaic(11, 11) As Double
+        For x As Integer = 0 To 11
+            For y As Integer = 0 To 11
+                mosaic(x, y) = If(x Mod 2 + y Mod 2 = 0, 1000, If(x Mod 2 + y Mod 2 = 2, 3000, 2000)) + If(x \ 2 = 3 AndAlso y \ 2 = 3, 4000, 0)
+            Next
+        Next
+        grey = New BayerColorConverter(WriteFits(Path.Combine(NewFolder(), "mosaic.fit"), mosaic), "RGGB").Convert()
+        Assert.Equal({grey(2, 2), grey(2, 2), grey(2, 2)}, {grey(2, 3), grey(3, 2), grey(3, 3)})
+        Assert.Equal(6 * 12 + 6, Enumerable.Range(0, 144).OrderByDescending(Function(k) grey(k \ 12, k Mod 12)).First())
         Dim missing As New BayerColorConverter(Path.Combine(NewFolder(), "none.fit"), "RGGB")
         Assert.Null(missing.Convert())
         Assert.StartsWith("Cannot load FITS image", missing.ErrorMessage)

@@ -16,6 +16,10 @@ Public Class IDCardManagerTests
         form.CustomScrollBar1.Value = 0
         Assert.Equal("V080", ShownNames(form).Last())
         Assert.Equal("V" & (81 - rows).ToString("000"), ShownNames(form)(0))
+        ' A wheel step down on the last page keeps it, and a click acts on the card it shows.
+        GetType(Control).GetMethod("OnMouseWheel", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form.DGV, {New MouseEventArgs(MouseButtons.None, 0, 5, 5, -120)})
+        ClickRow(form, 0)
+        Assert.Equal(ShownNames(form)(0), Global.My.MyProject.Forms.PhotoRT.mIDCardsMemory.IDCardDict.Keys.ElementAt(SelectedIndices(form).Single()))
         form.CustomScrollBar1.Value = form.CustomScrollBar1.Maximum
         Assert.Equal("V001", ShownNames(form)(0))
         CloseWhenIdle(form)
@@ -153,6 +157,9 @@ Public Class IDCardManagerTests
         Assert.Equal({"V001", "V003", "V005"}, ShownNames(form).Where(Function(n) n <> ""))
         Assert.False(File.Exists(Path.Combine(folder, "V002.xml")) OrElse File.Exists(Path.Combine(folder, "V004.png")))
         Assert.True(File.Exists(Path.Combine(folder, "V003.xml")))
+        ' The deleted cards are no longer selected, so a second Delete has nothing to act on.
+        Assert.Empty(AnswerMessageBoxes(Sub() ClickMenu(form.Delete_DDBtn, "Complete ID Card"), "Yes"))
+        Assert.Equal({"V001", "V003", "V005"}, ShownNames(form).Where(Function(n) n <> ""))
         CloseWhenIdle(form)
     End Sub
 
