@@ -111,8 +111,12 @@ Module PinPoint32
             End Select
 
         Catch ex As Exception
-            ' The caller learns the cause from the result file, once its path is known.
-            If OutputFile <> "" Then WriteToOutputFile(ex.Message)
+            ' The caller learns the cause from the result file, where one can be written.
+            Try
+                WriteToOutputFile(ex.Message)
+            Catch ex2 As Exception
+
+            End Try
         End Try
 
     End Sub
