@@ -7,7 +7,6 @@ using System.Data;
 using System.Drawing;
 using System.IO;
 using System.Linq;
-using System.Runtime.CompilerServices;
 using System.Windows.Forms;
 
 namespace PhotoRT
@@ -96,9 +95,8 @@ namespace PhotoRT
 
 				Base.WaitCursor(true);
 
-				string[] Filenames = new string[SelectedFiles_LB.Items.Count - 1 + 1];
-				int lastIdx = SelectedFiles_LB.Items.Count - 1;
-				for (int i = 0; i <= lastIdx; i++)
+				string[] Filenames = new string[SelectedFiles_LB.Items.Count];
+				for (int i = 0; i < Filenames.Length; i++)
 					Filenames[i] = Conversions.ToString(SelectedFiles_LB.Items[i]);
 
 				// Output goes to the folder of the first listed file.
@@ -173,8 +171,7 @@ namespace PhotoRT
 			if (Normalize_CB.Checked)
 			{
 				SaveFilename += @"_Normalized.fit";
-				int lastIdx2 = Filenames.Length - 1;
-				for (int i = 0; i <= lastIdx2; i++)
+				for (int i = 0; i < Filenames.Length; i++)
 				{
 					MyFITS.FITSImage VFITS = FS[i];
 					// Dividing each frame by its own median brings all frames to a common
@@ -189,18 +186,15 @@ namespace PhotoRT
 			}
 			if (RemoveHotPixels_CB.Checked)
 			{
-				int lastIdx3 = Filenames.Length - 1;
-				for (int i = 0; i <= lastIdx3; i++)
+				for (int i = 0; i < Filenames.Length; i++)
 				{
-					{
-						var withBlock = FS[i];
-						var image = new double[withBlock.Image.GetLength(0) - 1 + 1, withBlock.Image.GetLength(1) - 1 + 1];
-						// The hot-pixel remover works on a copy of the pixel array. The frame
-						// only receives the result through SetImage.
-						Array.Copy(withBlock.Image, image, withBlock.Image.Length);
-						image = HotPixelRemover.RemoveHotPixels(image);
-						withBlock.SetImage(image, true, false);
-					}
+					var frame = FS[i];
+					var image = new double[frame.Image.GetLength(0), frame.Image.GetLength(1)];
+					// The hot-pixel remover works on a copy of the pixel array. The frame
+					// only receives the result through SetImage.
+					Array.Copy(frame.Image, image, frame.Image.Length);
+					image = HotPixelRemover.RemoveHotPixels(image);
+					frame.SetImage(image, true, false);
 				}
 			}
 			double JDStart = 0d;
@@ -215,11 +209,9 @@ namespace PhotoRT
 				using (var FITSFile = new FitsFile(false))
 				{
 					string FileToLoad = Filename;
-					bool withBlock1 = false;
-					string withBlock2 = "";
-					bool withBlock3 = true;
-					bool withBlock4 = false;
-					FITSFile.LoadFile(ref FileToLoad, withBlock1, ref withBlock2, withBlock3, ref withBlock4);
+					string errorMessage = "";
+					bool isColor = false;
+					FITSFile.LoadFile(ref FileToLoad, false, ref errorMessage, true, ref isColor);
 					FITSFile.JDStartExp(ref FileJDStart);
 					FITSFile.Exposure(ref FileExposure);
 					// RA and DE are taken from the first file that gives a non-zero value. A
@@ -231,21 +223,18 @@ namespace PhotoRT
 					JDStart += FileJDStart;
 					Exposure += FileExposure;
 				}
-				{
-					var withBlock5 = Conversions.ToString(MathMethod_CB.SelectedItem);
-					// For Sum only the first file is read, so JDStart and Exposure hold that
-					// file's values. For the other methods every file is summed and then
-					// averaged below.
-					if ((withBlock5 ?? "") == (@"Sum" ?? ""))
-						break;
-				}
+				// For Sum only the first file is read, so JDStart and Exposure hold that
+				// file's values. For the other methods every file is summed and then
+				// averaged below.
+				if (Conversions.ToString(MathMethod_CB.SelectedItem) == @"Sum")
+					break;
 			}
 			if (Conversions.ToString(MathMethod_CB.SelectedItem) != @"Sum")
 			{
 				// Example: JD values 2460000.1 and 2460000.3 average to 2460000.2, the
 				// mid-time of the set.
-				JDStart = JDStart / Filenames.Count();
-				Exposure = Exposure / Filenames.Count();
+				JDStart = JDStart / Filenames.Length;
+				Exposure = Exposure / Filenames.Length;
 			}
 			// RA is read in degrees and divided by 15 to give hours, so 180 becomes 12 hours.
 			// The colons become spaces for the OBJCTRA keyword.
@@ -256,8 +245,7 @@ namespace PhotoRT
 			if (Stack_CB.Checked && Derotate_CB.Checked)
 			{
 				MyFITS.FITSImage FS0 = FS[0];
-				int lastIdx4 = Filenames.Count() - 1;
-				for (int i = 1; i <= lastIdx4; i++)
+				for (int i = 1; i < Filenames.Length; i++)
 				{
 					MyFITS.FITSImage VFITS = FS[i];
 					double[,] DerotatedImage = ImageRotation.RotateFitsImage(FS0, VFITS);
@@ -290,7 +278,7 @@ namespace PhotoRT
 					FITS.SetImage(FS.Sum(true).Image);
 					// A sum holds the signal of every frame, so the exposure written later is
 					// multiplied by the frame count. For example, 5 frames of 60 s give 300 s.
-					exposure_factor = Filenames.Count();
+					exposure_factor = Filenames.Length;
 					break;
 				}
 				case @"Mean":
@@ -315,9 +303,9 @@ namespace PhotoRT
 			FITS.Header.SetKey("PHOTOMSW", "Zentatia " + Base.ConvertZentatiaProductVersionToAutoUpdaterVersion(), true);
 
 			if (Stack_CB.Checked)
-				FITS.Header.AddKey("HISTORY", " ", Conversions.ToString(Operators.AddObject(Operators.AddObject(Operators.AddObject(MathMethod_CB.SelectedItem, " of "), Filenames.Length.ToString()), " stacked images")));
+				FITS.Header.AddKey("HISTORY", " ", MathMethod_CB.SelectedItem + " of " + Filenames.Length + " stacked images");
 			else
-				FITS.Header.AddKey("HISTORY", " ", Conversions.ToString(Operators.AddObject(Operators.AddObject(Operators.AddObject(MathMethod_CB.SelectedItem, " of "), Filenames.Length.ToString()), " images")));
+				FITS.Header.AddKey("HISTORY", " ", MathMethod_CB.SelectedItem + " of " + Filenames.Length + " images");
 
 			if (JDStart > 0d)
 			{
@@ -328,10 +316,9 @@ namespace PhotoRT
 			FITS.Header.SetKey("OBJCTDEC", DE_DMS);
 
 			var FITSFile1 = new FitsFile(false);
-			bool withBlock6 = false;
-			string withBlock7 = default;
-			bool withBlock8 = false;
-			FITSFile1.LoadFile(ref Filenames[0], withBlock6, ref withBlock7, true, ref withBlock8);
+			string firstErrorMessage = default;
+			bool firstIsColor = false;
+			FITSFile1.LoadFile(ref Filenames[0], false, ref firstErrorMessage, true, ref firstIsColor);
 			CopyEssentialKeywords(FITSFile1.MyFitsImage, ref FITS, false);
 
 			// EXPOSURE is written only when the first file reports an exposure. That value
@@ -355,8 +342,8 @@ namespace PhotoRT
 				{
 					int OriginalBITPIX = Conversions.ToInteger(FS[0].Header.GetKeyValue("BITPIX"));
 					bool BITPIX_All_Same = true;
-					int lastIdx5 = FS.FileNames.Count() - 1;
-					for (int idx = 1; idx <= lastIdx5; idx++)
+					int fileCount = FS.FileNames.Length;
+					for (int idx = 1; idx < fileCount; idx++)
 					{
 						int idxBITPIX = Conversions.ToInteger(FS[idx].Header.GetKeyValue("BITPIX"));
 						if (idxBITPIX != OriginalBITPIX)
@@ -404,12 +391,10 @@ namespace PhotoRT
 			{
 				if (SelectedFiles_LB.SelectedItems.Count > 0)
 				{
-					int i;
-					int loopTo = SelectedFiles_LB.SelectedItems.Count - 1;
 					// Items are removed from the last selected one backwards, because each removal
 					// shrinks SelectedItems.
-					for (i = loopTo; i >= 0; i += -1)
-						SelectedFiles_LB.Items.Remove(RuntimeHelpers.GetObjectValue(SelectedFiles_LB.SelectedItems[i]));
+					for (int i = SelectedFiles_LB.SelectedItems.Count - 1; i >= 0; i--)
+						SelectedFiles_LB.Items.Remove(SelectedFiles_LB.SelectedItems[i]);
 				}
 			}
 			catch (Exception ex)
@@ -490,7 +475,7 @@ namespace PhotoRT
 
 					string S = $"Combining files {i + 1} to {i + Batch.Count()} of {Files.Length} ...";
 					My.MyProject.Forms.PhotoRT.WriteStatusAppend(this, S, false, 3);
-					if (Verbose == true)
+					if (Verbose)
 						My.MyProject.Forms.PhotoRT.BatchModeWriteStatus(S);
 
 					var CombinedFilename = Path.GetFileName(ProcessFiles(Batch));
@@ -498,7 +483,7 @@ namespace PhotoRT
 					S = "Combined file " + CombinedFilename + " written";
 					My.MyProject.Forms.PhotoRT.WriteStatus(this, S, false, 3);
 
-					if (Verbose == true)
+					if (Verbose)
 						My.MyProject.Forms.PhotoRT.BatchModeWriteStatus(S);
 
 					AdvancedFolder_FileCounter++;
