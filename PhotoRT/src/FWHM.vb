@@ -59,18 +59,18 @@ Public Class FWHM
             Try
                 While (True)
                     avgnew = vlist.Average()
-                    Dim medbv As Double = CalculateMedian(vlist)
+                    Dim median As Double = CalculateMedian(vlist)
                     Dim sigma As Double = CalculateStandardDeviation(vlist)
-                    Dim hcf As Double = medbv + (3.0 * sigma)
+                    Dim clipLevel As Double = median + (3.0 * sigma)
                     If Math.Abs((avgnew - avgold) / avgold) < 0.002 Then
                         Exit While
                     End If
                     avgold = avgnew
                     For i = 0 To 99
-                        Dim bv As Integer = vlist.Last()
+                        Dim lastValue As Integer = vlist.Last()
                         vlist.RemoveAt(vlist.Count - 1)
-                        If bv < hcf Then
-                            vlist.Add(bv)
+                        If lastValue < clipLevel Then
+                            vlist.Add(lastValue)
                             Exit For
                         End If
                     Next
@@ -99,7 +99,7 @@ Public Class FWHM
             Dim DN As New List(Of Double)
             Dim Dnsum As Double = 0
 
-            Dim wxdosen As Double
+            Dim widthX As Double
 
             Try
                 ' Horizontal profile through the brightest pixel. Pixels above the background
@@ -111,7 +111,7 @@ Public Class FWHM
                         If cnt = 0 Then
                             scol -= i
                         End If
-                        DN.Add(CType(SubImage(i, srow), Double))
+                        DN.Add(SubImage(i, srow))
                         avgpix += (DN(cnt) * (scol - cnt) * (scol - cnt))
                         Dnsum = Dnsum + DN(cnt)
                         cnt = cnt + 1
@@ -119,13 +119,13 @@ Public Class FWHM
                 Next
 
                 avgpix = Math.Sqrt(avgpix / Dnsum)
-                wxdosen = 2 * Math.Sqrt((2 * Math.Log(2))) * avgpix
-                If InvalidDouble(wxdosen) Then GoTo ax3
+                widthX = 2 * Math.Sqrt((2 * Math.Log(2))) * avgpix
+                If InvalidDouble(widthX) Then GoTo HalfMaximumWidth
             Catch ex As Exception
-                GoTo ax3
+                GoTo HalfMaximumWidth
             End Try
 
-            Dim wydosen As Double
+            Dim widthY As Double
             Try
                 srow = maxY
                 scol = maxX
@@ -139,7 +139,7 @@ Public Class FWHM
                         If cnt = 0 Then
                             srow -= i
                         End If
-                        DN.Add(CType(SubImage(scol, i), Double))
+                        DN.Add(SubImage(scol, i))
                         avgpix += (DN(cnt) * (srow - cnt) * (srow - cnt))
                         Dnsum = Dnsum + DN(cnt)
                         cnt = cnt + 1
@@ -147,21 +147,21 @@ Public Class FWHM
                 Next
                 avgpix = Math.Sqrt(avgpix / Dnsum)
 
-                wydosen = 2 * Math.Sqrt((2 * Math.Log(2))) * avgpix
-                If InvalidDouble(wydosen) Then GoTo ax3
+                widthY = 2 * Math.Sqrt((2 * Math.Log(2))) * avgpix
+                If InvalidDouble(widthY) Then GoTo HalfMaximumWidth
             Catch ex As Exception
-                GoTo ax3
+                GoTo HalfMaximumWidth
             End Try
-            Dim fowaard As Double = (wxdosen + wydosen) / 2
+            Dim averageWidth As Double = (widthX + widthY) / 2
             ' NaN, infinity, or an average width of 1 pixel or less goes to the half-maximum
             ' estimate below.
-            If InvalidDouble(fowaard) OrElse fowaard <= 1 Then GoTo ax3
-            If fowaard = 0 Then fowaard = -1
-            Return fowaard
+            If InvalidDouble(averageWidth) OrElse averageWidth <= 1 Then GoTo HalfMaximumWidth
+            If averageWidth = 0 Then averageWidth = -1
+            Return averageWidth
 ' Flattens the box and takes the first and last values at or above half the maximum. Their index
 ' span is scaled to the box size: indices 200 and 240 of 441 values give 40 / 440 * 20, about
 ' 1.82.
-ax3:
+HalfMaximumWidth:
             vlist = New List(Of Integer)
             For rows = 0 To SubImage.GetLength(0) - 1
                 For cols = 0 To SubImage.GetLength(1) - 1
@@ -173,7 +173,7 @@ ax3:
 
             Dim x1 As Integer = vlist.FindIndex(Function(value) value >= h)
             Dim x2 As Integer = vlist.FindLastIndex(Function(value) value >= h)
-            Dim w As Double = CType((x2 - x1) / (vlist.Count - 1), Double) * OptimalBoxSize
+            Dim w As Double = (x2 - x1) / (vlist.Count - 1) * OptimalBoxSize
             If w = 0 Then w = -1
             Return w
 
@@ -221,7 +221,7 @@ ax3:
 
         Parallel.For(startrow, endrow + 1, Sub(row)
                                            For col = startcol To endcol
-                                               SubImage((row - startrow), CType((col - startcol), Integer)) = ParentFitsFile.GetImageValueInt(row, CType(col, Integer))
+                                               SubImage(row - startrow, col - startcol) = ParentFitsFile.GetImageValueInt(row, col)
                                            Next
                                        End Sub)
     End Sub

@@ -98,7 +98,6 @@ Public Class IDCardManagerForm
             ' the handler, controls below the form get it twice.
             HandleClickRecursive(Me)
         Catch ex As Exception
-            Dim StrX As String = ex.Message
         End Try
     End Sub
 
@@ -178,7 +177,7 @@ Public Class IDCardManagerForm
         DGV.Height = Me.Height - Panel1.Height - WindowsFrameAndTitleHeight
 
         ' Set the number of rows that can be shown in the DGV
-        NbrAllowedRows = CInt(Min(CDbl(DGV.Height) / CDbl(rowHeight) - 1, NbrDictEntries))
+        NbrAllowedRows = CInt(Min(DGV.Height / rowHeight - 1, NbrDictEntries))
 
         ' Adjust DGV.Height so that it exactly fits the required number of rows, the header and the border
         Dim AdjustedHeight As Integer = NbrAllowedRows * rowHeight + DGV.ColumnHeadersHeight + DGV.Height - DGV.ClientSize.Height
@@ -190,10 +189,10 @@ Public Class IDCardManagerForm
         ' The form height only ever grows here, to fit the rounded row count.
         Me.Height = CInt(Max(Me.Height, AdjustedHeight + Panel1.Height + WindowsFrameAndTitleHeight))
         ByPassResizeCall = False
-        ' Set the gsc.Maximum
+        ' Set the scroll bar's Maximum
         CustomScrollBar1.Maximum = NbrDictEntries - NbrAllowedRows
 
-        ' Set gsc position and height
+        ' Set the scroll bar's position and height
         CustomScrollBar1.Height = DGV.Height
         CustomScrollBar1.Left = DGV.Width
         ' Rows beyond a smaller page would go on showing cards of the old one.
@@ -267,7 +266,7 @@ Public Class IDCardManagerForm
         DGV.ClearSelection()
 
         ' Remove entries with empty StarNames, if any exist
-        DGV_RemoveEntriesWithEmpytStarNames()
+        DGV_RemoveEntriesWithEmptyStarNames()
 
         ' Adjust different text boxes size to match column widths
         Search_TB.Width = DGV.Columns(0).Width
@@ -645,9 +644,9 @@ Public Class IDCardManagerForm
             Dim Resp As MsgBoxResult
             If mRowSelectionManager.ListOfSelectedRowIndices.Count = 1 Then
                 ' DefaultButton1 makes Yes the default button.
-                Resp = MsgBox(mRowSelectionManager.ListOfSelectedRowIndices.Count.ToString & " ID Card will be deleted. This operation can not be undone. Do you want to proceed?", CType(CType(MsgBoxStyle.YesNo + MsgBoxStyle.Exclamation, Integer) + MsgBoxStyle.DefaultButton1, MsgBoxStyle), "Warning")
+                Resp = MsgBox(mRowSelectionManager.ListOfSelectedRowIndices.Count.ToString & " ID Card will be deleted. This operation can not be undone. Do you want to proceed?", MsgBoxStyle.YesNo Or MsgBoxStyle.Exclamation Or MsgBoxStyle.DefaultButton1, "Warning")
             Else
-                Resp = MsgBox(mRowSelectionManager.ListOfSelectedRowIndices.Count.ToString & " ID Cards will be deleted. This operation can not be undone. Do you want to proceed?", CType(CType(MsgBoxStyle.YesNo + MsgBoxStyle.Exclamation, Integer) + MsgBoxStyle.DefaultButton1, MsgBoxStyle), "Warning")
+                Resp = MsgBox(mRowSelectionManager.ListOfSelectedRowIndices.Count.ToString & " ID Cards will be deleted. This operation can not be undone. Do you want to proceed?", MsgBoxStyle.YesNo Or MsgBoxStyle.Exclamation Or MsgBoxStyle.DefaultButton1, "Warning")
             End If
             If Resp = MsgBoxResult.No Then
                 Exit Sub
@@ -1614,7 +1613,7 @@ Public Class IDCardManagerForm
         parentMenu.Items.Add(newMenuItem)
     End Sub
 
-    Private Sub gscVertical_ValueChanged() Handles CustomScrollBar1.ValueChanged
+    Private Sub CustomScrollBar1_ValueChanged() Handles CustomScrollBar1.ValueChanged
         If ByPassValueChanged Then
             Exit Sub
         End If
@@ -1649,7 +1648,7 @@ Public Class IDCardManagerForm
         ' rows at 18 px give 19 * 40 = 760.
         DGV.Height = CInt(Min((rowHeight + 1) * NbrAllowedRows, SY(950)))
 
-        ' Set the gsc position and height
+        ' Set the scroll bar's position and height
         CustomScrollBar1.Height = DGV.Height
         CustomScrollBar1.Left = DGV.Width
 
@@ -1739,7 +1738,7 @@ Public Class IDCardManagerForm
     ''' Keys are collected first and removed afterwards, because removing entries while enumerating
     ''' a Dictionary throws. Only the in-memory dictionary changes here; it is not saved.
     ''' </summary>
-    Public Sub DGV_RemoveEntriesWithEmpytStarNames()
+    Public Sub DGV_RemoveEntriesWithEmptyStarNames()
         ' Removes entries with empty StarNames, if any exist
         Try
             ' find entries with empty StarNames
