@@ -7,8 +7,6 @@ namespace MyFITS
     {
         public string Version()
         {
-            string output = "";
-
             ProcessStartInfo StartInfo = new ProcessStartInfo();
             StartInfo.FileName = "python.exe";
             StartInfo.Arguments = "-m pip show astracarta";
@@ -22,8 +20,7 @@ namespace MyFITS
                 using (System.IO.StreamReader reader = process.StandardOutput)
                 {
 
-                    output = reader.ReadToEnd();
-                    return output;
+                    return reader.ReadToEnd();
                 }
             }
    

@@ -14,7 +14,7 @@ namespace MyFITS
         /// <returns></returns>
         public static bool YearIsLeap(double year)
         {
-            if (Math.IEEERemainder((double)year, 4d) != 0d)
+            if (Math.IEEERemainder(year, 4d) != 0d)
                 return false;
             else if (Math.IEEERemainder(year, 100d) != 0d)
                 return true;
@@ -88,7 +88,7 @@ namespace MyFITS
         public static double[] CosineBell(int length)
         {
             double[] cb = new double[length];
-            double length_d = (double)length;
+            double length_d = length;
             for (int i = 0; i < (int)length_d; i++)
                 cb[i] = -(1 + Math.Cos(i / (length_d - 1.0D) * 2 * Math.PI)) * 0.5 + 1;
             return cb;
@@ -102,7 +102,7 @@ namespace MyFITS
         public static double[] Hanning(double[] data)
         {
             double[] output = new double[data.Length];
-            double MaxVal = (double)(data.Length);
+            double MaxVal = data.Length;
 
             double qWindow;
             for (int i = 0; i < (int)MaxVal; i++)
@@ -123,8 +123,8 @@ namespace MyFITS
         public static double[,] Hanning(double[,] data, bool do_parallel = false)
         {
             double[,] result = new double[data.GetLength(0), data.GetLength(1)];
-            double HL = (double)(data.GetLength(0));
-            double VL = (double)(data.GetLength(1));
+            double HL = data.GetLength(0);
+            double VL = data.GetLength(1);
 
             // the hanning filter is a equal to a two cosine bells along orthogonal directions.  So, just do one set and use the other set as the "unit" of the parallel subroutine,
             // since we really are just doing addition, addition, subtraction, and multiplcation there.
@@ -239,13 +239,13 @@ namespace MyFITS
         public static void Gaussian1d(double[] xdata, ref double[] G, double[] p)
         {
             int maxval = G.Length;
-            double middleval = (double)((double)maxval - 1) / 2.0d;
+            double middleval = (maxval - 1) / 2.0d;
 
             if (xdata == null)
             {
                 xdata = new double[maxval];
                 for (int i2 = 0; i2 < maxval; i2++)
-                    xdata[i2] = (double)i2 - middleval;
+                    xdata[i2] = i2 - middleval;
             }
 
             for (int i = 0; i < maxval; i++)
@@ -263,7 +263,7 @@ namespace MyFITS
             {
                 xdata = new double[maxval];
                 for (int i2 = 0; i2 < xdata.GetLength(0); i2++)
-                    xdata[i2] = (double)i2 - middleval;
+                    xdata[i2] = i2 - middleval;
 
             }
 

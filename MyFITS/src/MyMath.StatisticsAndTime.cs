@@ -61,7 +61,7 @@ namespace MyFITS
             // The sum of squares is divided by n - 1, giving the sample standard deviation. With
             // one element this divides by zero and gives NaN. With an empty array the mean is
             // already NaN.
-            STD = (double)Math.Sqrt(STD / ((double)(data.Length - 1)));
+            STD = Math.Sqrt(STD / (data.Length - 1));
             return STD;
         }
         public static double Stdv(double[,] data, double known_mean, bool do_parallel = false)
@@ -92,7 +92,7 @@ namespace MyFITS
                 }
             }); // end of Parallel.ForEach
             // The supplied mean is used as given, yet the divisor is still n - 1.
-            STD = (double)Math.Sqrt(STD / ((double)(data.Length - 1)));
+            STD = Math.Sqrt(STD / (data.Length - 1));
             return STD;
         }
         public static double Stdv(double[] data, bool do_parallel = false)
@@ -131,7 +131,7 @@ namespace MyFITS
                     STD += private_variance;
                 }
             }); // end of Parallel.ForEach
-            STD = (double)Math.Sqrt(STD / ((double)(data.Length - 1)));
+            STD = Math.Sqrt(STD / (data.Length - 1));
             return STD;
         }
         public static double Stdv(double[] data, double known_mean, bool do_parallel = false)
@@ -158,7 +158,7 @@ namespace MyFITS
                     STD += private_variance;
                 }
             }); // end of Parallel.ForEach
-            STD = (double)Math.Sqrt(STD / ((double)(data.Length - 1)));
+            STD = Math.Sqrt(STD / (data.Length - 1));
             return STD;
         }
         public static double Mean_RobustClipped(double[] data, double sigma)

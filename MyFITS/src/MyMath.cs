@@ -323,7 +323,7 @@ namespace MyFITS
 
             double[] xdata_dbl = new double[xdata.Length]; // Rdata Interpolation temp variables.
             double[] ydata_dbl = new double[ydata.Length];
-            for (int kk = 0; kk < xdata.Length; kk++) { xdata_dbl[kk] = (double)xdata[kk]; ydata_dbl[kk] = (double)ydata[kk]; }
+            for (int kk = 0; kk < xdata.Length; kk++) { xdata_dbl[kk] = xdata[kk]; ydata_dbl[kk] = ydata[kk]; }
             double[,] Rdata_dbl = Rdata; // Rdata set to normalize interpolation.
             // Only small boxes, half-width up to 15, are upsampled; a 31x31 box becomes 155x155 at
             // 5 samples per pixel, and larger ones are used as they are.

@@ -7,8 +7,6 @@ namespace MyFITS
     {
         public string Version()
         {
-            string output = "";
-
             ProcessStartInfo StartInfo = new ProcessStartInfo();
             StartInfo.FileName = "python.exe";
             StartInfo.Arguments = "--version";
@@ -21,8 +19,7 @@ namespace MyFITS
                 using (System.IO.StreamReader reader = process.StandardOutput)
                 {
 
-                    output = reader.ReadToEnd();
-                    return output;
+                    return reader.ReadToEnd();
                 }
             }
    
