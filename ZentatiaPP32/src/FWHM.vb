@@ -284,18 +284,18 @@ NextFinal:
 
             ' Every pixel is 0 or more here, so at least the peak is at or above HalfMax and
             ' FindIndex always succeeds.
-            Dim Hh As Integer = SubImageList2.Max()
+            Dim MaxValue As Integer = SubImageList2.Max()
             ' Find the half max of the subimage.  This gives a more constrained threshold below which pixel values are ignored
-            Dim HalfMax As Double = Hh / 2
+            Dim HalfMax As Double = MaxValue / 2
 
             ' Capture the position of the horizontal value at the max value
             Dim MaxHIndex As Integer = SubImageList2.FindIndex(Function(value) value >= HalfMax)
             ' Now get hsig which gives an approximate horizontal diameter of the subimage at the max value at MaxHIndex.
             ' if not valid, return a failure
-            Dim RHmmh20 As Double = CDbl(SubImageList2.FindLastIndex(Function(value) value >= HalfMax) - MaxHIndex) / (SubImageList2.Count - 1) * OptimalBoxSize
-            If RHmmh20 = 0 Then RHmmh20 = -1
+            Dim HalfMaxWidth As Double = CDbl(SubImageList2.FindLastIndex(Function(value) value >= HalfMax) - MaxHIndex) / (SubImageList2.Count - 1) * OptimalBoxSize
+            If HalfMaxWidth = 0 Then HalfMaxWidth = -1
 
-            Return RHmmh20
+            Return HalfMaxWidth
         Catch ex As Exception
             Return -1
         End Try

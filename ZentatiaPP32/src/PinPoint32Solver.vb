@@ -1,5 +1,4 @@
 Imports ZentatiaPP32.PinPoint32
-Imports ZentatiaPP32.ZentatiaSCAPFile
 Imports System.Text
 Imports MyFITS
 
@@ -72,10 +71,10 @@ Public Class PinPoint32Solver
             Dim Height As Integer = ParentFitsImage.Image.GetLength(1)
             Dim No_Hots(Width - 1, Height - 1) As Double
 
-            Dim FitsMeanHalf2 As Double = ParentFitsImage.Mean
+            Dim FitsMean As Double = ParentFitsImage.Mean
             ' A zero mean is replaced with 1000 so the hot-pixel threshold passed below is never
             ' zero.
-            If FitsMeanHalf2 = 0 Then FitsMeanHalf2 = 1000
+            If FitsMean = 0 Then FitsMean = 1000
 
             IO.Directory.CreateDirectory(My.Computer.FileSystem.SpecialDirectories.MyDocuments & "\Zentatia\Temp")
             Dim FitsModified As New FITSImage(newFileNameURL, True)
@@ -85,7 +84,7 @@ Public Class PinPoint32Solver
             ' The parent header is used so BITPIX and other keywords carry over to the temporary
             ' file.
             FitsModified.Header = ParentFitsImage.Header
-            No_Hots = HotPixelRemover.RemoveHotPixels(No_Hots, CSng(FitsMeanHalf2), 3)
+            No_Hots = HotPixelRemover.RemoveHotPixels(No_Hots, CSng(FitsMean), 3)
 
             FitsModified.SetImage(No_Hots, True, False)
             FitsModified.WriteImage(newFileNameURL, Base.BitpixToTypeCode(CInt(ParentFitsImage.Header.GetKeyValue("BITPIX"))), True)
@@ -171,14 +170,13 @@ Public Class PinPoint32Solver
 
     Private Function WriteWCSandEXSfiles() As Boolean
         Try
-            Dim tOutputPath As String = OutputPath
             Try
                 ' MkDir throws when the folder already exists, and that error is ignored.
-                MkDir(tOutputPath)
+                MkDir(OutputPath)
             Catch ex As Exception
             End Try
             ' For example, output path "C:\out" and "M42.fit" give "C:\out\M42.wcs".
-            Dim WCSOutputFilepath As String = Base.RemoveDoubleBackslashes(tOutputPath + "\" + Base.RemoveFileExtension(Base.ExtractFileNameFromPath(FitsFilePath)) + ".wcs")
+            Dim WCSOutputFilepath As String = Base.RemoveDoubleBackslashes(OutputPath + "\" + Base.RemoveFileExtension(Base.ExtractFileNameFromPath(FitsFilePath)) + ".wcs")
             Dim Enc As New UTF8Encoding(False)
             Dim fitsFile As FITSImage = mFitsFile.MyFitsImage
             Using writer As IO.StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(WCSOutputFilepath, False, Enc)
