@@ -83,10 +83,10 @@ Public Class PinPoint32Solver
                 End If
 
                 'Update mFITSFile with header info produced by PinPoint
-                Dim PinPointHeaader As FITSHeader
+                Dim PinPointHeader As FITSHeader
                 Dim PinPointImage = New FITSImage(FitsFilePath, Nothing, True, True, True, True)
-                PinPointHeaader = New FITSHeader(FitsFilePath)   ' We retrieve only the header
-                PinPointImage.Header = PinPointHeaader
+                PinPointHeader = New FITSHeader(FitsFilePath)   ' We retrieve only the header
+                PinPointImage.Header = PinPointHeader
                 mFitsFile.MyFitsImage = PinPointImage
 
                 ' WriteWCSandEXSfiles reads mFitsFile.MyFitsImage, so the header reload above must
@@ -157,16 +157,15 @@ Public Class PinPoint32Solver
 
     Private Function WriteWCSandEXSfiles() As Boolean
         Try
-            Dim rootOutputFilePath As String = OutputPath
             Try
                 ' Fails when the folder already exists, which is the normal case, so the error is
                 ' ignored.
-                MkDir(rootOutputFilePath)
+                MkDir(OutputPath)
             Catch ex As Exception
 
             End Try
 
-            Dim wcsFilePath As String = RemoveDoubleBackslashes(rootOutputFilePath & "\" & RemoveFileExtension(ExtractFileNameFromPath(FitsFilePath)) & ".wcs")
+            Dim wcsFilePath As String = RemoveDoubleBackslashes(OutputPath & "\" & RemoveFileExtension(ExtractFileNameFromPath(FitsFilePath)) & ".wcs")
 
             ' The UTF8 encoding with BOM is problematic when reading the file in C# (but not in VB.NET?)
             ' This is why we set the 2nd parameter to False and thus eliminate the BOM from the text file
