@@ -315,24 +315,23 @@ namespace PhotoRT
 			FITS.Header.SetKey("OBJCTRA", RA_HMS);
 			FITS.Header.SetKey("OBJCTDEC", DE_DMS);
 
-			var FITSFile1 = new FitsFile(false);
+			var FirstFitsFile = new FitsFile(false);
 			string firstErrorMessage = default;
 			bool firstIsColor = false;
-			FITSFile1.LoadFile(ref Filenames[0], false, ref firstErrorMessage, true, ref firstIsColor);
-			CopyEssentialKeywords(FITSFile1.MyFitsImage, ref FITS, false);
+			FirstFitsFile.LoadFile(ref Filenames[0], false, ref firstErrorMessage, true, ref firstIsColor);
+			CopyEssentialKeywords(FirstFitsFile.MyFitsImage, ref FITS, false);
 
 			// EXPOSURE is written only when the first file reports an exposure. That value
 			// replaces the one computed above and is scaled by exposure_factor.
-			if (FITSFile1.Exposure(ref Exposure))
+			if (FirstFitsFile.Exposure(ref Exposure))
 			{
 				Exposure = Exposure * exposure_factor;
 				FITS.Header.SetKey("EXPOSURE", Exposure.ToString());
 			}
 			string Filter = default;
-			if (FITSFile1.Filter(ref Filter))
+			if (FirstFitsFile.Filter(ref Filter))
 				FITS.Header.SetKey("FILTER", Filter);
-			FITSFile1.Dispose();
-			FITSFile1 = null;
+			FirstFitsFile.Dispose();
 			int WriteBITPIX = 0;
 			if (My.MyProject.Forms.PhotoRT.PM.MainLevel.PreserveFitsFileSize)
 			{
