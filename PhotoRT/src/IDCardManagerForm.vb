@@ -2104,7 +2104,6 @@ Public Class IDCardManagerForm
                 DGV.Rows(DGV_RowCounter).Cells(5).Value = MagRange
                 DGV.Rows(DGV_RowCounter).Cells(6).Value = Period
                 DGV.Rows(DGV_RowCounter).Cells(7).Value = Designation
-                dgvcmb = New DataGridViewComboBoxCell
                 dgvcmb = CType(DGV.Rows(DGV_RowCounter).Cells(8), DataGridViewComboBoxCell)
                 dgvcmb.Items.Clear()
                 For Each RefStar As String In RefStarsStrings
@@ -2114,7 +2113,6 @@ Public Class IDCardManagerForm
                 ' index 0 as the selected star.
                 If dgvcmb.Items.Count > 0 Then dgvcmb.Value = dgvcmb.Items(0)
                 DGV.Rows(DGV_RowCounter).Cells(9).Value = CheckStarId
-                dgvcmb = New DataGridViewComboBoxCell
                 dgvcmb = CType(DGV.Rows(DGV_RowCounter).Cells(10), DataGridViewComboBoxCell)
                 dgvcmb.Items.Clear()
                 For Each CompStar As String In CompStarsStrings
