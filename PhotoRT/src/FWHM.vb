@@ -231,7 +231,7 @@ HalfMaximumWidth:
     ''' </summary>
     ''' <param name="maxX"></param>
     ''' <param name="maxY"></param>
-    Private Sub SubImageMaxPix(ByRef maxX As Integer, ByRef maxY As Double)
+    Private Sub SubImageMaxPix(ByRef maxX As Integer, ByRef maxY As Integer)
         Dim rows As Integer = SubImage.GetLength(0)
         Dim cols As Integer = SubImage.GetLength(1)
 
