@@ -1,8 +1,5 @@
 Imports MyFITS
 Imports System.IO
-Imports System.Runtime.InteropServices
-Imports System.Security.Policy
-Imports System.Collections.Specialized.BitVector32
 
 ''' <summary>
 ''' Estimates a star's FWHM in pixels from a box around a position in ParentFitsFile, returning -1
@@ -362,7 +359,7 @@ NextFinal:
 
     End Sub
 
-    Private Sub SubImageMaxPix(ByRef maxX As Integer, ByRef maxY As Double)
+    Private Sub SubImageMaxPix(ByRef maxX As Integer, ByRef maxY As Integer)
         ' Find the X,Y coordinights of the brightest pixel in a 2 dimensional array (subimage)
         ' In other words, find the peak pixel of the image
 
