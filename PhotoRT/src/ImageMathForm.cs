@@ -337,7 +337,7 @@ namespace PhotoRT
 			{
 				// The source BITPIX is kept only when every input file has the same one.
 				// Otherwise WriteBITPIX stays 0 and the writer chooses.
-				if (FS.FileNames.Count() > 0)
+				if (FS.FileNames.Length > 0)
 				{
 					int OriginalBITPIX = Conversions.ToInteger(FS[0].Header.GetKeyValue("BITPIX"));
 					bool BITPIX_All_Same = true;
@@ -465,14 +465,13 @@ namespace PhotoRT
 				My.MyProject.Forms.PhotoRT.WriteStatus(this, "Combining files...", false, 3);
 				Base.WaitCursor(true);
 
-				int lastFile = Files.Length - 1;
 				// Example: 10 files with G = 4 give groups 1–4, 5–8 and 9–10. The last group may
 				// be shorter.
-				for (int i = 0; i <= lastFile; i = i + G)
+				for (int i = 0; i < Files.Length; i += G)
 				{
 					string[] Batch = Files.Skip(i).Take(G).ToArray();
 
-					string S = $"Combining files {i + 1} to {i + Batch.Count()} of {Files.Length} ...";
+					string S = $"Combining files {i + 1} to {i + Batch.Length} of {Files.Length} ...";
 					My.MyProject.Forms.PhotoRT.WriteStatusAppend(this, S, false, 3);
 					if (Verbose)
 						My.MyProject.Forms.PhotoRT.BatchModeWriteStatus(S);
