@@ -7,7 +7,6 @@ namespace NorneNix
         /// several catalogues can be held together.
         /// </summary>
         public enum CatalogSource
-
         {
             UCAC4,
             AUID,
